@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="fenleraservice.asmx.vb" Class="Test4.fenleraservice" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="fenleraservice_Token.asmx.vb" Class="Test4.fenleraservice_Token" %>
