@@ -118,3 +118,18 @@ Public Class TicketAttachmentDownloadResult
 	''' </summary>
 	Public Property ContentBase64 As String
 End Class
+
+Public Class TicketApiResult
+	Public Property Success As Boolean
+	Public Property Message As String
+End Class
+
+''' <summary>
+''' The customer's ticket session found from its token: the session row's id, the mobile it was
+''' opened for and the customer code chosen in it (Nothing until one is chosen).
+''' </summary>
+Friend Class TicketSessionContext
+	Public Property SessionId As Long
+	Public Property Mobile As String
+	Public Property ActiveCodeMoshtari As String
+End Class

@@ -134,6 +134,12 @@ Partial Public Class fenleraservice
         End If
     End Function
 
+    Public Function IsCorrectShomareMoshtariAlmas(CodeMoshtari As String) As Boolean
+        Dim Alm As New classAlmas
+        Dim dt As DataTable = Alm.GDtTB("Select fldCodeMoshtari from tblMoshtariha Where fldCodeMoshtari='" & Replace(CStr(CodeMoshtari), "'", "''") & "'")
+        Return dt.Rows.Count > 0 AndAlso PoshtibaniMonghazi(CodeMoshtari) = False
+    End Function
+
     Public Function IsCorrectShomareMoshtariFentedor(CodeMoshtari)
         Dim Alm As New classFentedor
         Dim dt As New DataTable

@@ -514,9 +514,9 @@ Partial Public Class fenleraservice
                 Dim cn As New SqlClient.SqlConnection(StrConnection)
                 Dim cm As New SqlClient.SqlCommand(query, cn)
                 cm.Parameters.AddWithValue("@CodeVisitor", CodeVisitor)
-                cm.Parameters.AddWithValue("@DateTa", Decimal.Parse(DateTa, Globalization.CultureInfo.InvariantCulture))
-                cm.Parameters.AddWithValue("@TimeAz", Decimal.Parse(TimeAz, Globalization.CultureInfo.InvariantCulture))
-                cm.Parameters.AddWithValue("@TimeTa", Decimal.Parse(TimeTa, Globalization.CultureInfo.InvariantCulture))
+                cm.Parameters.AddWithValue("@DateTa", Decimal.Parse(DateTa, System.Globalization.CultureInfo.InvariantCulture))
+                cm.Parameters.AddWithValue("@TimeAz", Decimal.Parse(TimeAz, System.Globalization.CultureInfo.InvariantCulture))
+                cm.Parameters.AddWithValue("@TimeTa", Decimal.Parse(TimeTa, System.Globalization.CultureInfo.InvariantCulture))
                 cn.Open()
                 dt.Load(cm.ExecuteReader())
                 cn.Close()
@@ -680,6 +680,11 @@ FROM            TblTablighVisitor where FldType=1 and FldVaziat=1 order by Id de
         Catch ex As Exception
 
         End Try
+    End Sub
+    ' Marks the bank SMS rows that the device has fetched as sent, as getSmsBankFromServer does.
+    Public Sub updateVaziat(ByVal StrConnection As String)
+        Dim cls As New Class1
+        cls.gAp("update tblRizeSmsBank set fldVaziat='send' where fldVaziat='no'", StrConnection)
     End Sub
     Public Sub updateNotification(ByVal StrConnection As String, ByVal Id As Long)
         Dim cls As New Class1

@@ -17,12 +17,6 @@ Imports System.Data
 Partial Public Class fenleraservice
     Inherits System.Web.Services.WebService
 
-    ''' <summary>
-    ''' 30 × 1024 × 1024 = 31,457,280 bytes. Uploads above this size, or of zero bytes, are
-    ''' rejected.
-    ''' </summary>
-    Private Const TicketAttachmentMaxSizeBytes As Long = 31457280
-
     <WebMethod()>
     <ScriptMethod(ResponseFormat:=ResponseFormat.Json)>
     Public Function GetMyTicketQuota(SessionToken As String) As TicketQuotaResult
