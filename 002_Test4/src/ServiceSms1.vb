@@ -2,7 +2,7 @@ Option Strict Off
 Option Explicit On
 
 ' Client proxy of the pattern-SMS web service (reference ServiceSms1). Its URL is the appSetting
-' ServiceSms1Url of the host's config.
+' ServiceSms1Url of the host's config, else the SMS stand-in's address.
 Namespace ServiceSms1
     
     '''<remarks/>
@@ -16,7 +16,7 @@ Namespace ServiceSms1
         '''<remarks/>
         Public Sub New()
             MyBase.New
-            Me.Url = System.Configuration.ConfigurationManager.AppSettings("ServiceSms1Url")
+            Me.Url = If(System.Configuration.ConfigurationManager.AppSettings("ServiceSms1Url"), "http://127.0.0.1:8080/sms/smsserver.asmx")
         End Sub
         
         ''' <summary>
