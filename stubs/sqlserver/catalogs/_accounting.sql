@@ -1,0 +1,2 @@
+-- Plain stand-in for SQL Server (not the real thing): schema of a customer's accounting database
+-- (the desktop accounting program's per-customer catalog). Applied to any catalog that has no schema file of its own.
