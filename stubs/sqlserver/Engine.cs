@@ -523,7 +523,14 @@ class Sess
     {
         var (_, name) = TableName(t, 2, out int open);
         int close = Tx.Match(t, open);
-        Raw($"CREATE TABLE {Lex.Emit(name)} ({ColumnDefs(Tx.Sl(t, open + 1, close), c, true)})");
+        var defs = Tx.Sl(t, open + 1, close);
+        Raw($"CREATE TABLE {Lex.Emit(name)} ({ColumnDefs(defs, c, true)})");
+        var id = Tx.SplitCommas(defs).FirstOrDefault(d => d.Any(x => x.Is("IDENTITY")));
+        if (id == null) return;
+        int j = 1; while (j < id.Count && !ColWords.Any(w => id[j].Is(w))) j++;
+        var db = name.Count > 1 ? Lex.Emit(name.Take(1)) + "." : "";
+        Raw($"CREATE TABLE IF NOT EXISTS {db}__tsql_identity(tbl TEXT COLLATE NOCASE, col TEXT COLLATE NOCASE, type TEXT); INSERT INTO {db}__tsql_identity VALUES(@t, @c, @y)",
+            new() { ["@t"] = name[^1].V, ["@c"] = id[0].V, ["@y"] = Tx.TypeText(Tx.Sl(id, 1, j)) });
     }
 
     void MakeTemp(string tn, List<Tok> defs, Ctx c) => Raw($"DROP TABLE IF EXISTS temp.\"{tn}\"; CREATE TEMP TABLE \"{tn}\" ({ColumnDefs(defs, c, true)})");
@@ -613,11 +620,14 @@ class Sess
                     while (rd.Read()) { var a = new object[rd.FieldCount]; rd.GetValues(a); rows.Add(a); }
                     RowCount = rows.Count;
                     if (capture || Out == null) return rows;
-                    var cols = new List<Col>();
+                    var cols = new List<Col>(); System.Data.DataTable st = null;
                     for (int i = 0; i < rd.FieldCount; i++)
                     {
                         var h = hints != null && hints.Count == rd.FieldCount ? hints[i] : (rd.GetName(i), null);
-                        cols.Add(Types.Column(h.Item1, rd.GetDataTypeName(i), h.Item2, rows, i));
+                        var decl = rd.GetDataTypeName(i);
+                        if (decl == "INTEGER" && (st ??= rd.GetSchemaTable()).Rows[i]["BaseTableName"] is string bt && bt.Length > 0)
+                            decl = IdentityType(st.Rows[i]["BaseSchemaName"] as string, bt, st.Rows[i]["BaseColumnName"] as string) ?? decl;
+                        cols.Add(Types.Column(h.Item1, decl, h.Item2, rows, i));
                     }
                     Out.Rows(cols, rows); Out.Done(rows.Count, true, !NoCount);
                     return rows;
@@ -636,14 +646,20 @@ class Sess
         }
     }
 
+    string IdentityType(string db, string table, string col)
+    {
+        try { return RawScalar($"SELECT type FROM \"{(string.IsNullOrEmpty(db) ? "main" : db)}\".__tsql_identity WHERE tbl = @t AND col = @c", new() { ["@t"] = table, ["@c"] = col }) as string; }
+        catch (SqliteException) { return null; }
+    }
+
     static SqlErr Map(SqliteException e)
     {
         var m = e.Message; Match x;
-        if ((x = Regex.Match(m, @"no such table: (\S+)")).Success) return new SqlErr(208, $"Invalid object name '{x.Groups[1].Value}'.");
-        if ((x = Regex.Match(m, @"no such column: (\S+)")).Success) return new SqlErr(207, $"Invalid column name '{x.Groups[1].Value}'.");
-        if ((x = Regex.Match(m, @"no such function: (\S+)")).Success) return new SqlErr(195, $"'{x.Groups[1].Value}' is not a recognized built-in function name.");
+        if ((x = Regex.Match(m, @"no such table: ([^'\s]+)")).Success) return new SqlErr(208, $"Invalid object name '{x.Groups[1].Value}'.");
+        if ((x = Regex.Match(m, @"no such column: ([^'\s]+)")).Success) return new SqlErr(207, $"Invalid column name '{x.Groups[1].Value}'.");
+        if ((x = Regex.Match(m, @"no such function: ([^'\s]+)")).Success) return new SqlErr(195, $"'{x.Groups[1].Value}' is not a recognized built-in function name.");
         if (m.Contains("UNIQUE constraint failed")) return new SqlErr(2627, "Violation of UNIQUE KEY constraint. Cannot insert duplicate key. (" + m + ")", 14);
-        if ((x = Regex.Match(m, @"NOT NULL constraint failed: (\S+)")).Success) return new SqlErr(515, $"Cannot insert the value NULL into column '{x.Groups[1].Value}'; column does not allow nulls. INSERT fails.");
+        if ((x = Regex.Match(m, @"NOT NULL constraint failed: ([^'\s]+)")).Success) return new SqlErr(515, $"Cannot insert the value NULL into column '{x.Groups[1].Value}'; column does not allow nulls. INSERT fails.");
         if (m.Contains("already exists")) return new SqlErr(2714, "There is already an object named in the database. (" + m + ")");
         if (m.Contains("syntax error")) return new SqlErr(102, "Incorrect syntax. (" + m + ")", 15);
         return new SqlErr(50000, m);
@@ -663,7 +679,7 @@ class Sess
             if (e.Count > 2 && e[^2].Is("AS")) { name = e[^1].V; e = Tx.Sl(e, 0, e.Count - 2); }
             else if (e.Count > 1 && e[^1].IsName && !e[^1].Is("END") && !e[^2].Is(".") && (e[^2].Is(")") || e[^2].IsName || e[^2].K is K.Str or K.Num or K.Var)) { name = e[^1].V; e = Tx.Sl(e, 0, e.Count - 1); }
             else if (e.Count > 2 && e[0].IsName && e[1].Is("=")) { name = e[0].V; e = Tx.Sl(e, 2, e.Count); }
-            if (name == null) name = e.Count == 1 && e[0].IsName ? e[0].V : e.Count == 3 && e[1].Is(".") ? e[2].V : "";
+            if (name == null) name = e.Count % 2 == 1 && e.Where((x, i) => i % 2 == 0 ? x.IsName : x.Is(".")).Count() == e.Count ? e[^1].V : "";
             string h = null; var f = e[0];
             if (f.Is("CAST") && e.Count > 1 && e[1].Is("(")) { int m = Tx.Match(e, 1); int asx = Tx.Find(e, 2, m, "AS"); if (asx > 0 && m == e.Count - 1) h = Tx.TypeText(Tx.Sl(e, asx + 1, m)); }
             else if (f.Is("CONVERT") && e.Count > 2 && Tx.Match(e, 1) == e.Count - 1) h = e[2].V.ToLowerInvariant();
