@@ -626,7 +626,7 @@ class Sess
                         var h = hints != null && hints.Count == rd.FieldCount ? hints[i] : (rd.GetName(i), null);
                         var decl = rd.GetDataTypeName(i);
                         if (decl == "INTEGER" && (st ??= rd.GetSchemaTable()).Rows[i]["BaseTableName"] is string bt && bt.Length > 0)
-                            decl = IdentityType(st.Rows[i]["BaseSchemaName"] as string, bt, st.Rows[i]["BaseColumnName"] as string) ?? decl;
+                            decl = IdentityType(st.Rows[i]["BaseCatalogName"] as string, bt, st.Rows[i]["BaseColumnName"] as string) ?? decl;
                         cols.Add(Types.Column(h.Item1, decl, h.Item2, rows, i));
                     }
                     Out.Rows(cols, rows); Out.Done(rows.Count, true, !NoCount);
@@ -665,6 +665,27 @@ class Sess
         return new SqlErr(50000, m);
     }
 
+    static string Hint(List<Tok> e, Ctx c)
+    {
+        if (e.Count == 0) return null;
+        var f = e[0]; bool call = e.Count > 2 && e[1].Is("(") && Tx.Match(e, 1) == e.Count - 1;
+        if (e.Count == 1) return f.K switch { K.Var => c.V.TryGetValue(f.V, out var v) ? v.Type : null, K.Num => f.V.Contains('.') ? "float" : "int", K.Str => "nvarchar", _ => null };
+        if (e.Count == 2 && f.Is("-") && e[1].K == K.Num) return e[1].V.Contains('.') ? "float" : "int";
+        if (e.Count > 1 && e[0].Is("(") && Tx.Match(e, 0) == e.Count - 1 && !e[1].Is("SELECT")) return Hint(Tx.Sl(e, 1, e.Count - 1), c);
+        if (f.Is("ROW_NUMBER") || f.Is("RANK") || f.Is("DENSE_RANK")) return "bigint";
+        if (!call) return null;
+        var args = Tx.SplitCommas(Tx.Sl(e, 2, e.Count - 1));
+        if (f.Is("CAST")) { int asx = Tx.Find(e, 2, e.Count - 1, "AS"); return asx > 0 ? Tx.TypeText(Tx.Sl(e, asx + 1, e.Count - 1)) : null; }
+        if (f.Is("CONVERT")) return Tx.TypeText(args[0]);
+        if (f.Is("COUNT") || f.Is("LEN") || f.Is("ISNUMERIC") || f.Is("CHARINDEX") || f.Is("DATEDIFF") || f.Is("DATEPART")) return "int";
+        if (f.Is("ROW_NUMBER") || f.Is("COUNT_BIG")) return "bigint";
+        if (f.Is("GETDATE") || f.Is("DATEADD") || f.Is("SYSDATETIME")) return "datetime";
+        if (f.Is("MAX") || f.Is("MIN") || f.Is("SUM")) return Hint(args[0], c);
+        if (f.Is("ISNULL") || f.Is("COALESCE")) return args.Select(a => Hint(a, c)).FirstOrDefault(x => x != null && x != "int");
+        if (f.Is("QUOTENAME") || f.Is("LTRIM") || f.Is("RTRIM") || f.Is("LOWER") || f.Is("UPPER") || f.Is("LEFT") || f.Is("RIGHT") || f.Is("SUBSTRING") || f.Is("REPLACE")) return "nvarchar";
+        return null;
+    }
+
     // (name, type hint) for each item of the outer select list, or null when it cannot tell.
     List<(string, string)> Hints(List<Tok> t, Ctx c)
     {
@@ -680,17 +701,7 @@ class Sess
             else if (e.Count > 1 && e[^1].IsName && !e[^1].Is("END") && !e[^2].Is(".") && (e[^2].Is(")") || e[^2].IsName || e[^2].K is K.Str or K.Num or K.Var)) { name = e[^1].V; e = Tx.Sl(e, 0, e.Count - 1); }
             else if (e.Count > 2 && e[0].IsName && e[1].Is("=")) { name = e[0].V; e = Tx.Sl(e, 2, e.Count); }
             if (name == null) name = e.Count % 2 == 1 && e.Where((x, i) => i % 2 == 0 ? x.IsName : x.Is(".")).Count() == e.Count ? e[^1].V : "";
-            string h = null; var f = e[0];
-            if (f.Is("CAST") && e.Count > 1 && e[1].Is("(")) { int m = Tx.Match(e, 1); int asx = Tx.Find(e, 2, m, "AS"); if (asx > 0 && m == e.Count - 1) h = Tx.TypeText(Tx.Sl(e, asx + 1, m)); }
-            else if (f.Is("CONVERT") && e.Count > 2 && Tx.Match(e, 1) == e.Count - 1) h = e[2].V.ToLowerInvariant();
-            else if ((f.Is("COUNT") || f.Is("LEN") || f.Is("ISNUMERIC") || f.Is("CHARINDEX") || f.Is("DATEDIFF")) && Tx.Match(e, 1) == e.Count - 1) h = "int";
-            else if (f.Is("ROW_NUMBER") || f.Is("COUNT_BIG")) h = "bigint";
-            else if ((f.Is("GETDATE") || f.Is("DATEADD") || f.Is("SYSDATETIME")) && Tx.Match(e, 1) == e.Count - 1) h = "datetime";
-            else if (e.Count == 1 && f.K == K.Var) h = c.V.TryGetValue(f.V, out var v) ? v.Type : null;
-            else if (e.Count == 1 && f.K == K.Num) h = f.V.Contains('.') ? "float" : "int";
-            else if (e.Count == 2 && f.Is("-") && e[1].K == K.Num) h = e[1].V.Contains('.') ? "float" : "int";
-            else if (e.Count == 1 && f.K == K.Str) h = "nvarchar";
-            r.Add((name, h));
+            r.Add((name, Hint(e, c)));
         }
         return r;
     }
@@ -715,7 +726,7 @@ static class Types
                 else if (v is double) { allInt = false; allDt = false; }
                 else { allInt = allNum = false; if (!(v is string s && DtRx.IsMatch(s))) allDt = false; }
             }
-            type = !any ? "int" : allInt ? (small ? "int" : "bigint") : allNum ? "float" : allDt ? "datetime" : "nvarchar";
+            type = !any ? "nvarchar" : allInt ? (small ? "int" : "bigint") : allNum ? "float" : allDt ? "datetime" : "nvarchar";
         }
         var ti = ForType(type);
         if (!rows.All(r => Fits(ti, r[i]))) ti = ForType("nvarchar");
