@@ -9,7 +9,7 @@ realm=BACKEND.TEST; kport=${SQLSTANDIN_KDC_PORT:-48088}; user=${SQLSTANDIN_KRB_U
 export KRB5_CONFIG="$krb/krb5.conf" KRB5_KDC_PROFILE="$krb/kdc.conf" KRB5CCNAME="FILE:$krb/ccache"
 
 for h in sqlhost.example server.example; do
-  grep -qE "^127\.0\.0\.1[[:space:]].*\b$h\b" /etc/hosts || echo "127.0.0.1 $h" >> /etc/hosts
+  grep -qE "^127\.0\.0\.1[[:space:]].*\b$h\b" /etc/hosts || echo "127.0.0.1 $h" >> /etc/hosts || echo "warning: cannot add $h to /etc/hosts" >&2
 done
 
 cat > "$KRB5_CONFIG" <<CONF
