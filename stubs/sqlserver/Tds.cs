@@ -237,7 +237,7 @@ class Conn
 {
     readonly TcpClient client; readonly NetworkStream ns; int packetSize = 4096;
     readonly Sess s = new();
-    public Conn(TcpClient c) { client = c; ns = c.GetStream(); }
+    public Conn(TcpClient c) { client = c; c.NoDelay = true; ns = c.GetStream(); }
 
     byte[] ReadFull(int n)
     {
@@ -261,13 +261,13 @@ class Conn
 
     void Send(byte type, byte[] data)
     {
-        int max = packetSize - 8, off = 0; byte id = 1;
+        int max = packetSize - 8, off = 0; byte id = 1; var o = new MemoryStream();
         do
         {
             int n = Math.Min(max, data.Length - off); bool last = off + n >= data.Length;
-            var h = new byte[] { type, (byte)(last ? 1 : 0), (byte)((n + 8) >> 8), (byte)(n + 8), 0, 0, id++, 0 };
-            ns.Write(h); ns.Write(data, off, n); off += n;
+            o.Write(new byte[] { type, (byte)(last ? 1 : 0), (byte)((n + 8) >> 8), (byte)(n + 8), 0, 0, id++, 0 }); o.Write(data, off, n); off += n;
         } while (off < data.Length);
+        ns.Write(o.GetBuffer(), 0, (int)o.Length);
     }
 
     public void Serve()
