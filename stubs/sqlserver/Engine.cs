@@ -17,6 +17,7 @@ interface ISink
     void Rows(List<Col> cols, List<object[]> rows);
     void Done(long count, bool select, bool hasCount);
     void Env(byte type, byte[] nv, byte[] ov);
+    void EnvStr(byte type, string nv, string ov);
 }
 
 class Col { public string Name; public TI Ti; }
@@ -241,8 +242,10 @@ class Sess
         try { Raw("ROLLBACK"); } catch (SqliteException) { }
         Out?.Env(10, Array.Empty<byte>(), Desc(TxId));
     }
+    public string LoginDb;
     public void Reset()
     {
+        if (LoginDb != null && DbName != LoginDb) Use(LoginDb);
         if (TranCount > 0) { TranCount = 0; try { Raw("ROLLBACK"); } catch (SqliteException) { } }
         NoCount = false;
     }
@@ -306,7 +309,7 @@ class Sess
             case "ROLLBACK": TranRollback(); return;
             case "SAVE": case "PRINT": return;
             case "RETURN": c.Ret = t.Count > 1 ? Scalar(Tx.Sl(t, 1, t.Count), c) : 0L; c.Returned = true; return;
-            case "USE": Use(t[1].V); return;
+            case "USE": { var old = DbName; Use(t[1].V); Out?.EnvStr(1, DbName, old); return; }
             case "RAISERROR":
                 { var args = Tx.SplitCommas(Tx.Sl(t, 2, Tx.Match(t, 1))); throw new SqlErr(50000, Conv.Str(Scalar(args[0], c)), args.Count > 1 ? (int)Convert.ToInt64(Scalar(args[1], c)) : 16); }
             case "THROW":
@@ -524,7 +527,7 @@ class Sess
         var (_, name) = TableName(t, 2, out int open);
         int close = Tx.Match(t, open);
         var defs = Tx.Sl(t, open + 1, close);
-        Raw($"CREATE TABLE {Lex.Emit(name)} ({ColumnDefs(defs, c, true)})");
+        Raw($"CREATE {(name[^1].V.StartsWith('#') ? "TEMP " : "")}TABLE {Lex.Emit(name)} ({ColumnDefs(defs, c, true)})");
         var id = Tx.SplitCommas(defs).FirstOrDefault(d => d.Any(x => x.Is("IDENTITY")));
         if (id == null) return;
         int j = 1; while (j < id.Count && !ColWords.Any(w => id[j].Is(w))) j++;
@@ -732,6 +735,7 @@ static class Types
         if (!rows.All(r => Fits(ti, r[i]))) ti = ForType("nvarchar");
         if (ti.T == 0xE7 && rows.Any(r => r[i] is string s && s.Length > 4000)) ti.Len = 0xFFFF;
         for (int r = 0; r < rows.Count; r++) rows[r][i] = ToClr(ti, rows[r][i]);
+        if (name != null && (name.Length > 128 || name.IndexOfAny("()'+*/".ToCharArray()) >= 0)) name = "";
         return new Col { Name = name ?? "", Ti = ti };
     }
 

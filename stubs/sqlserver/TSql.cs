@@ -245,6 +245,7 @@ static class Tx
         {
             var x = t[i];
             if (x.Is("COLLATE") && i + 1 < t.Count && t[i + 1].IsName) { i++; continue; }
+            if (x.K == K.Id && x.V.StartsWith('#')) { r.Add(new Tok(K.QId, x.V)); continue; }
             if (x.Is("WITH") && i + 2 < t.Count && t[i + 1].Is("(") && Hints.Contains(t[i + 2].V)) { i = Match(t, i + 1); continue; }
             if (x.IsName && x.V.Equals("dbo", StringComparison.OrdinalIgnoreCase) && i + 1 < t.Count && t[i + 1].Is(".")) { i++; continue; }
             if (x.IsName && x.V.Equals("sys", StringComparison.OrdinalIgnoreCase) && i + 2 < t.Count && t[i + 1].Is(".") && t[i + 2].V.Equals("procedures", StringComparison.OrdinalIgnoreCase))
@@ -446,7 +447,6 @@ static class Tx
             if (call && x.Is("ISNULL")) { o.Add(Id("ifnull")); continue; }
             if (call && (x.Is("LEFT") || x.Is("RIGHT"))) { o.Add(Id("tsql_" + x.V.ToLowerInvariant())); continue; }
             if (call && x.Is("SUBSTRING")) { o.Add(Id("substr")); continue; }
-            if (call && (x.Is("SYSDATETIME") || x.Is("GETUTCDATE") && false)) { o.Add(Id("getdate")); continue; }
             if (x.Is("CURRENT_TIMESTAMP")) { o.Add(Id("getdate")); o.Add(S("(")); o.Add(S(")")); continue; }
             if (call && x.Is("COUNT_BIG")) { o.Add(Id("count")); continue; }
             o.Add(x);

@@ -318,7 +318,7 @@ class Conn
         var db = Str(68); if (db.Length == 0) db = "master";
         try
         {
-            s.Use(db);
+            s.Use(db); s.LoginDb = db;
             r.EnvStr(1, db, "master");
             r.Env(7, Types.Coll, Array.Empty<byte>());
             r.EnvStr(4, packetSize.ToString(), "4096");
