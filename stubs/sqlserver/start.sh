@@ -63,9 +63,9 @@ ENV
 
 pidf="$run/sqlserver.pid"
 if [ -f "$pidf" ] && kill -0 "$(cat "$pidf")" 2>/dev/null; then echo "SQL Server stand-in already running (pid $(cat "$pidf"))"; exit 0; fi
-dll="$here/bin/Release/net10.0/SqlServerStandIn.dll"
+dll="$here/bin/Debug/net10.0/SqlServerStandIn.dll"
 if [ ! -f "$dll" ] || [ -n "$(find "$here" -name '*.cs' -newer "$dll" -print -quit)" ]; then
-  dotnet build "$here/SqlServerStandIn.csproj" -c Release -nologo -v q >/dev/null
+  dotnet build "$here/SqlServerStandIn.csproj" -nologo -v q >/dev/null
 fi
 SQLSTANDIN_ROOT="$repo" SQLSTANDIN_DATA="${SQLSTANDIN_DATA:-$run/sqldata}" nohup dotnet "$dll" >>"$run/sqlserver.log" 2>&1 &
 echo $! > "$pidf"
