@@ -665,7 +665,8 @@ class Sess
         if ((x = Regex.Match(m, @"NOT NULL constraint failed: ([^'\s]+)")).Success) return new SqlErr(515, $"Cannot insert the value NULL into column '{x.Groups[1].Value}'; column does not allow nulls. INSERT fails.");
         if (m.Contains("already exists")) return new SqlErr(2714, "There is already an object named in the database. (" + m + ")");
         if (m.Contains("syntax error")) return new SqlErr(102, "Incorrect syntax. (" + m + ")", 15);
-        return new SqlErr(50000, m);
+        x = Regex.Match(m, @"^SQLite Error \d+: '(.*)'\.?$", RegexOptions.Singleline);
+        return new SqlErr(m.Contains("Conversion failed") ? 245 : 50000, x.Success ? x.Groups[1].Value : m);
     }
 
     static string Hint(List<Tok> e, Ctx c)

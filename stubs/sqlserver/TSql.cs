@@ -150,8 +150,8 @@ class Parser
                     var prev = p > st ? t[p - 1] : null;
                     if (cond) break;
                     if (x.Is("SELECT") && prev != null && (prev.Is("UNION") || prev.Is("ALL") || prev.Is("EXCEPT") || prev.Is("INTERSECT"))) { }
-                    else if (x.Is("SELECT") && (kind == "INSERT" || kind == "WITH") && !seenSel) seenSel = true;
-                    else if ((x.Is("INSERT") || x.Is("UPDATE") || x.Is("DELETE")) && kind == "WITH" && !seenSel) seenSel = true;
+                    else if (kind == "WITH" && (x.Is("SELECT") || x.Is("INSERT") || x.Is("UPDATE") || x.Is("DELETE"))) { kind = x.V.ToUpperInvariant(); seenSel = kind != "INSERT"; }
+                    else if (x.Is("SELECT") && kind == "INSERT" && !seenSel) seenSel = true;
                     else if (x.Is("SET") && kind == "UPDATE" && !seenSet) seenSet = true;
                     else if (x.Is("WITH") && p + 1 < t.Count && t[p + 1].Is("(")) { }
                     else if (x.Is("WITH") && kind == "CREATE") { }

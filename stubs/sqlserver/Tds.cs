@@ -398,7 +398,10 @@ class Conn
                 {
                     var a = args[i]; if (!a.Out || a.Ti == null) continue;
                     r.W.Write((byte)0xAC); r.W.Write((ushort)i); r.BVarChar(a.Name); r.W.Write((byte)1); r.W.Write(0u); r.W.Write((ushort)0x0009);
-                    a.Ti.Write(r.W); a.Ti.WriteVal(r.W, a.Val);
+                    a.Ti.Write(r.W);
+                    var probe = new BinaryWriter(new MemoryStream());
+                    try { a.Ti.WriteVal(probe, a.Val); } catch (Exception) { a.Val = null; }
+                    a.Ti.WriteVal(r.W, a.Val);
                 }
             }
             r.DoneTok(0xFE, (ushort)(r.Error ? 2 : 0), 0xE0, 0);
