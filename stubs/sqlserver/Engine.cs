@@ -569,7 +569,7 @@ class Sess
             if (d.Count == 0 || d[0].Is("CONSTRAINT") || d[0].Is("PRIMARY") || d[0].Is("UNIQUE") || d[0].Is("FOREIGN") || d[0].Is("CHECK")) continue;
             var def = ColumnDef(d, c, null);
             var m = Regex.Match(def, @" DEFAULT \((.*)\)");
-            bool volatileDefault = m.Success && m.Groups[1].Value.Contains('(');
+            bool volatileDefault = m.Success && Regex.IsMatch(m.Groups[1].Value, @"\w\s*\(");
             if (volatileDefault || (!m.Success && def.Contains("NOT NULL")))
             {
                 def = def.Replace("NOT NULL", "").Replace(m.Success ? m.Value : "\u0001", "");
