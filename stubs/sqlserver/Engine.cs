@@ -22,7 +22,7 @@ interface ISink
 
 class Col { public string Name; public TI Ti; }
 class Var { public string Type; public object Val; public string Table; }
-class Ctx { public Dictionary<string, Var> V = new(StringComparer.OrdinalIgnoreCase); public bool Returned; public object Ret; public string Proc = ""; }
+class Ctx { public Dictionary<string, Var> V = new(StringComparer.OrdinalIgnoreCase); public bool Returned, Brk, Cont; public object Ret; public string Proc = ""; }
 class Arg { public string Name; public object Val; public TI Ti; public bool Out; public string TvpType; public List<object[]> TvpRows; }
 
 static class Store
@@ -248,6 +248,10 @@ class Sess
         if (LoginDb != null && DbName != LoginDb) Use(LoginDb);
         if (TranCount > 0) { TranCount = 0; try { Raw("ROLLBACK"); } catch (SqliteException) { } }
         NoCount = false;
+        if (Db == null) return;
+        var temps = new List<string>();
+        using (var c = Db.CreateCommand()) { c.CommandText = "SELECT name FROM temp.sqlite_master WHERE type = 'table'"; using var r = c.ExecuteReader(); while (r.Read()) temps.Add(r.GetString(0)); }
+        foreach (var n in temps) Raw($"DROP TABLE temp.\"{n.Replace("\"", "\"\"")}\"");
     }
 
     // ---- interpreter ----
@@ -257,9 +261,9 @@ class Sess
     {
         switch (s)
         {
-            case Blk b: foreach (var x in b.L) { if (c.Returned) break; Exec(x, c); } break;
+            case Blk b: foreach (var x in b.L) { if (c.Returned || c.Brk || c.Cont) break; Exec(x, c); } break;
             case IfS i: if (Bool(i.Cond, c)) Exec(i.Then, c); else if (i.Else != null) Exec(i.Else, c); break;
-            case WhileS w: for (int n = 0; !c.Returned && Bool(w.Cond, c); n++) { if (n > 1000000) throw new SqlErr(50000, "WHILE loop ran too long"); Exec(w.Body, c); } break;
+            case WhileS w: for (int n = 0; !c.Returned && Bool(w.Cond, c); n++) { if (n > 1000000) throw new SqlErr(50000, "WHILE loop ran too long"); Exec(w.Body, c); c.Cont = false; if (c.Brk) { c.Brk = false; break; } } break;
             case TryS t:
                 try { Exec(t.Try, c); }
                 catch (SqlErr e) { ErrMsg = e.Message; ErrNum = e.Num; Exec(t.Catch, c); }
@@ -308,6 +312,8 @@ class Sess
             case "COMMIT": TranCommit(); return;
             case "ROLLBACK": TranRollback(); return;
             case "SAVE": case "PRINT": return;
+            case "BREAK": c.Brk = true; return;
+            case "CONTINUE": c.Cont = true; return;
             case "RETURN": c.Ret = t.Count > 1 ? Scalar(Tx.Sl(t, 1, t.Count), c) : 0L; c.Returned = true; return;
             case "USE": { var old = DbName; Use(t[1].V); Out?.EnvStr(1, DbName, old); return; }
             case "RAISERROR":
@@ -381,7 +387,16 @@ class Sess
             else a.Val = e.Count == 1 && e[0].IsName && !e[0].Is("NULL") ? e[0].V : Scalar(e, c);
             args.Add(a);
         }
-        var st = CallProc(sb.ToString(), args);
+        object st = 0L;
+        if (sb.ToString().Equals("sp_executesql", StringComparison.OrdinalIgnoreCase))
+        {
+            var dc = new Ctx { Proc = c.Proc };
+            var decl = Tx.SplitCommas(Lex.Run(args.Count > 1 ? Conv.Str(args[1].Val) ?? "" : ""));
+            foreach (var a in args.Skip(2)) dc.V[a.Name] = new Var { Type = decl.FirstOrDefault(d => d.Count > 1 && d[0].V.Equals(a.Name, StringComparison.OrdinalIgnoreCase)) is { } d ? Tx.TypeText(d.Skip(1).TakeWhile(x => !x.Is("OUTPUT") && !x.Is("OUT")).ToList()) : null, Val = a.Val };
+            RunBatch(Conv.Str(args[0].Val) ?? "", dc);
+            foreach (var a in args.Skip(2)) if (a.Out) a.Val = dc.V[a.Name].Val;
+        }
+        else st = CallProc(sb.ToString(), args);
         if (ret != null) ret.Val = st;
         foreach (var (a, v) in outs) v.Val = Conv.To(v.Type, a.Val);
         cur = c;
