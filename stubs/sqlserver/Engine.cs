@@ -255,7 +255,13 @@ class Sess
     }
 
     // ---- interpreter ----
-    public void RunBatch(string text, Ctx c) => Exec(new Parser(Lex.Run(text)).All(), c);
+    public void RunBatch(string text, Ctx c)
+    {
+        var t = Lex.Run(text);
+        int i = t.FindIndex(x => !x.Is(";"));
+        if (i >= 0 && i + 1 < t.Count && (t[i].Is("CREATE") || t[i].Is("ALTER")) && (t[i + 1].Is("PROC") || t[i + 1].Is("PROCEDURE"))) return; // procedures live in files
+        Exec(new Parser(t).All(), c);
+    }
 
     public void Exec(Stmt s, Ctx c)
     {
@@ -375,6 +381,7 @@ class Sess
     void ExecProc(List<Tok> t, Ctx c)
     {
         int i = 1; Var ret = null;
+        if (t[1].Is("(")) { RunBatch(Conv.Str(Scalar(Tx.Sl(t, 2, Tx.Match(t, 1)), c)) ?? "", c); return; }
         if (t[i].K == K.Var && t[i + 1].Is("=")) { ret = Lookup(c, t[i].V); i += 2; }
         var sb = new StringBuilder(); while (i < t.Count && (t[i].IsName || t[i].Is(".") || t[i].Is("-"))) sb.Append(t[i++].V);
         var args = new List<Arg>(); var outs = new List<(Arg, Var)>();
