@@ -127,10 +127,6 @@ ORDER BY lm.fldSort, m.fldModuleName;",
         Return "Data Source=" & MyIp & ";Initial Catalog=cyvirioo_almasaccounting;Integrated Security=True;Connect Timeout=30"
     End Function
 
-    Private Function ModuleDraravioConnString() As String
-        Return "Data Source=" & MyIp & ";Initial Catalog=draravio_almasaccounting;Integrated Security=True;Connect Timeout=30"
-    End Function
-
     Private Function ModuleHesabdariConnString() As String
         Return "Data Source=" & MyIp & ";Initial Catalog=hesabdari-Belneno-New;Persist Security Info=True;User ID=appuser;Password=YOUR_DB_PASSWORD;TrustServerCertificate=True;Connect Timeout=30"
     End Function

@@ -29,7 +29,7 @@ Partial Public Class fenleraservice
                 Return "ERROR|شناسه پرداخت معتبر نیست."
             End If
 
-            Using Conn As New SqlConnection(ModuleDraravioConnString())
+            Using Conn As New SqlConnection(ModuleCyviriooConnString())
                 Conn.Open()
                 Dim out As New StringBuilder()
                 Using cmd As New SqlCommand("
@@ -74,7 +74,7 @@ WHERE m.IDFromTableT = @IDFromTableT;", Conn)
             Dim todayInt As Integer = ToJalaliNumber(DateTime.Now)
             Dim inserted As Integer = 0
 
-            Using Conn As New SqlConnection(ModuleDraravioConnString())
+            Using Conn As New SqlConnection(ModuleCyviriooConnString())
                 Conn.Open()
                 Dim items = Activations.Split("|"c)
                 For Each itemPart In items
