@@ -756,8 +756,9 @@ static class Types
         }
         var ti = ForType(type);
         if (!rows.All(r => Fits(ti, r[i]))) ti = ForType("nvarchar");
-        if (ti.T == 0xE7 && rows.Any(r => r[i] is string s && s.Length > 4000)) ti.Len = 0xFFFF;
         for (int r = 0; r < rows.Count; r++) rows[r][i] = ToClr(ti, rows[r][i]);
+        if (ti.T == 0xE7 && ti.Len != 0xFFFF && rows.Select(r => r[i] is string s ? s.Length : 0).DefaultIfEmpty(0).Max() is int longest && longest * 2 > ti.Len)
+            ti.Len = longest > 4000 ? 0xFFFF : 8000;
         if (name != null && (name.Length > 128 || name.IndexOfAny("()'+*/".ToCharArray()) >= 0)) name = "";
         return new Col { Name = name ?? "", Ti = ti };
     }
@@ -780,7 +781,7 @@ static class Types
             case "smallmoney": return Dec(10, 4);
             case "datetime": case "datetime2": case "smalldatetime": case "date": return new TI { T = 0x6F, Len = 8 };
             case "varbinary": case "binary": case "image": return new TI { T = 0xA5, Len = parts.Contains("max") ? 0xFFFF : 8000 };
-            default: return new TI { T = 0xE7, Len = parts.Contains("max") ? 0xFFFF : 8000, Coll = Coll };
+            default: int n = Arg(1, 0); return new TI { T = 0xE7, Len = parts.Contains("max") ? 0xFFFF : n > 0 && n <= 4000 ? n * 2 : 8000, Coll = Coll };
         }
     }
     static TI Dec(int p, int s) { p = Math.Clamp(p, 1, 38); return new TI { T = 0x6A, Prec = (byte)p, Scale = (byte)Math.Min(s, p), Len = p <= 9 ? 5 : p <= 19 ? 9 : p <= 28 ? 13 : 17 }; }
