@@ -588,6 +588,8 @@ class Sess
         var (_, name) = TableName(t, 2, out _);
         foreach (var d in Tx.SplitCommas(Tx.Sl(t, ad + 1, t.Count)))
         {
+            int df = Tx.Find(d, 0, d.Count, "DEFAULT"), fr = Tx.Find(d, 0, d.Count, "FOR");
+            if (df >= 0 && fr > df && (d[0].Is("CONSTRAINT") || d[0].Is("DEFAULT"))) { SetDefault(name, d[fr + 1].V, Lex.Emit(Tx.Rewrite(Tx.Sl(d, df + 1, fr), this))); continue; }
             if (d.Count == 0 || d[0].Is("CONSTRAINT") || d[0].Is("PRIMARY") || d[0].Is("UNIQUE") || d[0].Is("FOREIGN") || d[0].Is("CHECK")) continue;
             var def = ColumnDef(d, c, null);
             var m = Regex.Match(def, @" DEFAULT \((.*)\)");
@@ -600,6 +602,19 @@ class Sess
             }
             else Raw($"ALTER TABLE {Lex.Emit(name)} ADD COLUMN {def}");
         }
+    }
+
+    // ALTER TABLE t ADD [CONSTRAINT x] DEFAULT (v) FOR col: SQLite cannot alter a column, so the stored CREATE TABLE text gets the default.
+    void SetDefault(List<Tok> name, string col, string expr)
+    {
+        var db = name.Count > 1 ? name[0].V : "main";
+        var sql = RawScalar($"SELECT sql FROM \"{db}\".sqlite_master WHERE type = 'table' AND name = @n COLLATE NOCASE", new() { ["@n"] = name[^1].V }) as string;
+        var m = sql == null ? Match.Empty : Regex.Match(sql, "\"" + Regex.Escape(col.Replace("\"", "\"\"")) + "\"\\s+[^\\s,)]+(?<rest>[^,]*)", RegexOptions.IgnoreCase);
+        if (!m.Success || m.Groups["rest"].Value.Contains(" DEFAULT ")) return;
+        int at = m.Groups["rest"].Index;
+        var v = Convert.ToInt64(RawScalar($"PRAGMA \"{db}\".schema_version"));
+        Raw($"PRAGMA writable_schema=ON; UPDATE \"{db}\".sqlite_master SET sql = @s WHERE type = 'table' AND name = @n COLLATE NOCASE; PRAGMA writable_schema=OFF; PRAGMA \"{db}\".schema_version={v + 1};",
+            new() { ["@s"] = sql[..at] + " DEFAULT (" + expr + ")" + sql[at..], ["@n"] = name[^1].V });
     }
 
     // ---- running one statement on SQLite ----
