@@ -24,7 +24,7 @@ static class Program
         var tasks = ports.Select(port => Task.Run(async () =>
         {
             var l = new TcpListener(IPAddress.Loopback, port); l.Start();
-            while (true) { var c = await l.AcceptTcpClientAsync(); _ = Task.Run(() => new Conn(c).Serve()); }
+            while (true) { var c = await l.AcceptTcpClientAsync(); new Thread(new Conn(c).Serve) { IsBackground = true }.Start(); }
         })).ToArray();
         Console.WriteLine($"SQL Server stand-in listening on 127.0.0.1:{string.Join(",", ports)}; data in {Store.DataDir}");
         Task.WaitAny(tasks);
