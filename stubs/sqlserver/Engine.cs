@@ -274,7 +274,10 @@ class Sess
                 try { Exec(t.Try, c); }
                 catch (SqlErr e) { ErrMsg = e.Message; ErrNum = e.Num; Exec(t.Catch, c); }
                 break;
-            case Sq q: Simple(q.T, c); break;
+            case Sq q:
+                try { Simple(q.T, c); }
+                catch (SqliteException e) { Console.Error.WriteLine($"[sql error] {e.Message}\n  {Lex.Emit(q.T)}"); throw Map(e); }
+                break;
         }
     }
 
