@@ -52,3 +52,15 @@ CREATE TABLE almasaccounting.tblUpdateOnlineMoshtari(fldCodeMoshtari nvarchar(50
 GO
 CREATE TABLE dbo.webtblUserInfo(fldUserName nvarchar(50), fldPassword nvarchar(50), fldActive nvarchar(5))
 GO
+-- Bank SMS relay (sendSmsBankToServer*, getSmsBankFromServer*, getListeBankFromServer)
+CREATE TABLE tblRizeSmsBank(ID bigint IDENTITY(1,1) PRIMARY KEY, fldCodeMoshtari nvarchar(50), fldCodeBankAndroid int, fldCodeBankWindows nvarchar(50),
+  fldMatn nvarchar(max), fldIdAndroid bigint, fldVaziat nvarchar(10) DEFAULT 'no', fldDatetime datetime DEFAULT GETDATE(), fldSharh nvarchar(500));
+CREATE TABLE tblListeBankSms(ID int IDENTITY(1,1) PRIMARY KEY, fldCodeBank int, fldNameBank nvarchar(100), fldShomareSms nvarchar(50));
+GO
+-- Webinars (procedures GetWebinarInfo, WebinarRes)
+CREATE TABLE tblWebinar(ID int IDENTITY(1,1) PRIMARY KEY, fldOnvan nvarchar(200), fldDate nvarchar(20), fldLink nvarchar(500));
+CREATE TABLE tblWebinarRes(ID int IDENTITY(1,1) PRIMARY KEY, fldWebinarID int, fldCodeMoshtari nvarchar(50), fldShomare nvarchar(20), fldDatetime datetime DEFAULT GETDATE());
+GO
+-- Server address for the desktop program (GetIP)
+CREATE TABLE tblSetting(IP nvarchar(100), fldFrame int, fldPort int, Pass nvarchar(100));
+GO

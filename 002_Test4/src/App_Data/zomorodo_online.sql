@@ -1,0 +1,10 @@
+-- Schema of the zomorodo_online database: the tables and columns the code uses.
+
+-- Customers and the address of each one's database, 'server]catalog]user]password' (Connection, ConnectionByCodeMoshtari*, GetAllUsers, GetUserBy*)
+CREATE TABLE TblMain(FldImei nvarchar(50), fldCodeMoshtari nvarchar(50), fldName nvarchar(200), FldAddress nvarchar(500));
+CREATE TABLE TblMainTtac(fldCodeMoshtari nvarchar(50), FldAddress nvarchar(500));
+GO
+-- App versions and picture FTP accounts (Version, GetPicFTP)
+CREATE TABLE TblVersion(FldType nvarchar(20), FldVersion nvarchar(20), FldLink nvarchar(500));
+CREATE TABLE tblFtpPic(Id int IDENTITY(1,1) PRIMARY KEY, fldFtpAddress nvarchar(200), fldCodeMoshtari nvarchar(50), fldUsername nvarchar(100), fldPassword nvarchar(100), fldLink nvarchar(500), fldType nvarchar(20));
+GO
