@@ -72,6 +72,10 @@ Public Class BankWebinarShopTests
         Assert.Contains("""fldTedad"":""0""", Xml(CallMethod("getWebinarOneData", "CodeMoshtari", "td-web-1", "id", id)))
         Assert.Equal("No Result", Xml(CallMethod("WebinarRes", "CodeMoshtari", "td-web-1", "Shomare", "", "id", "999999", "flag", "1")))
         Assert.Equal("No Result", Xml(CallMethod("getWebinarOneData", "CodeMoshtari", "td-web-1", "id", "999999")))
+        ' GetWebinarInfo (the leftover) lists the payment rows changed after a date
+        CallMethod("SavePay", "Name", "td webinar fee", "Mobile", "09120000102", "Price", "1000", "Link", "l")
+        Assert.Contains("td webinar fee", Xml(CallMethod("GetWebinarInfo", "CodeMoshtari", "td-web-1", "StrDate", "2000-01-01")))
+        Assert.Equal("No Result", Xml(CallMethod("GetWebinarInfo", "CodeMoshtari", "td-web-1", "StrDate", "2999-01-01")))
     End Sub
 
     ' Shop td-shop-1 sends through the SMS stand-in's account; td-shop-2 has a wrong password.
