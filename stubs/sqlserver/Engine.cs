@@ -316,6 +316,15 @@ class Sess
             case "SELECT":
                 int a = 1; if (a < t.Count && t[a].Is("TOP")) a += t[a + 1].Is("(") ? Tx.Match(t, a + 1) - a + 1 : 2;
                 if (a + 1 < t.Count && t[a].K == K.Var && t[a + 1].Is("=")) { SelectAssign(t, a, c); return; }
+                if (Tx.Find(t, 1, t.Count, "INTO") is int into && into > 0)
+                {
+                    var (_, nm) = TableName(t, into + 1, out int after);
+                    var q = Tx.Rewrite(Tx.Sl(t, 0, into).Concat(Tx.Sl(t, after, t.Count)).ToList(), this);
+                    Run(new List<Tok> { new(K.Id, "CREATE"), new(K.Id, nm[^1].V.StartsWith('#') ? "TEMP" : ""), new(K.Id, "TABLE") }.Concat(nm).Append(new Tok(K.Id, "AS")).Concat(q).ToList(), c, false, true);
+                    RowCount = Convert.ToInt64(RawScalar($"SELECT COUNT(*) FROM {Lex.Emit(nm)}") ?? 0L);
+                    if (!NoCount) Out?.Done(RowCount, false, true);
+                    return;
+                }
                 break;
             case "BEGIN": TranBegin(); return;
             case "COMMIT": TranCommit(); return;
@@ -621,11 +630,11 @@ class Sess
     }
 
     // ---- running one statement on SQLite ----
-    public List<object[]> Run(List<Tok> t, Ctx c, bool capture)
+    public List<object[]> Run(List<Tok> t, Ctx c, bool capture, bool rewritten = false)
     {
         cur = c;
         var hints = t[0].Is("SELECT") ? Hints(t, c) : null;
-        var rt = Tx.Rewrite(t.ToList(), this);
+        var rt = rewritten ? t : Tx.Rewrite(t.ToList(), this);
         var ps = new Dictionary<string, object>(); var o = new List<Tok>();
         foreach (var x in rt)
         {
@@ -958,6 +967,7 @@ static class Fn
         F("month", a => Conv.Date(a[0]) is DateTime d ? d.Month : DBNull.Value);
         F("day", a => Conv.Date(a[0]) is DateTime d ? d.Day : DBNull.Value);
         F("tsql_convert", a => Conv.To((string)a[0], a[1], a.Length > 2 && a[2] is long st ? st : -1));
+        F("tsql_try_convert", a => { try { return Conv.To((string)a[0], a[1], a.Length > 2 && a[2] is long st ? st : -1); } catch (Exception) { return DBNull.Value; } });
         F("dateadd", a =>
         {
             if (a[1] is DBNull || Conv.Date(a[2]) is not DateTime d) return DBNull.Value;

@@ -431,12 +431,13 @@ static class Tx
         {
             var x = t[i];
             bool call = x.K == K.Id && i + 1 < t.Count && t[i + 1].Is("(");
-            if (call && (x.Is("CAST") || x.Is("CONVERT")))
+            if (call && (x.Is("CAST") || x.Is("CONVERT") || x.Is("TRY_CAST") || x.Is("TRY_CONVERT")))
             {
+                bool tryIt = x.V.StartsWith("TRY_", StringComparison.OrdinalIgnoreCase); if (tryIt) x = Id(x.V[4..]);
                 int e = Match(t, i + 1); List<Tok> expr, type, style = null;
                 if (x.Is("CAST")) { int a = Find(t, i + 2, e, "AS"); expr = Sl(t, i + 2, a); type = Sl(t, a + 1, e); }
                 else { var args = SplitCommas(Sl(t, i + 2, e)); type = args[0]; expr = args[1]; style = args.Count > 2 ? args[2] : null; }
-                o.Add(Id("tsql_convert")); o.Add(S("(")); o.Add(new Tok(K.Str, TypeText(type))); o.Add(S(",")); o.AddRange(Funcs(expr));
+                o.Add(Id(tryIt ? "tsql_try_convert" : "tsql_convert")); o.Add(S("(")); o.Add(new Tok(K.Str, TypeText(type))); o.Add(S(",")); o.AddRange(Funcs(expr));
                 if (style != null) { o.Add(S(",")); o.AddRange(Funcs(style)); }
                 o.Add(S(")")); i = e; continue;
             }
