@@ -274,8 +274,8 @@ Partial Public Class fenleraservice
                 WHERE fldCodeMoshtari = '" & Replace(CodeMoshtari, "'", "''") & "' AND fldCodeNarmafzar= '" & Replace(strCodeNarmafzar, "'", "''") & "' AND fldLevel IS NOT NULL")
         For i As Long = 0 To Dt.Rows.Count - 1
             Dim Row As DataRow = Rtn.NewRow
-            Row(0) = Dt.Rows(i)("fldActiveCode")
-            Row(1) = Dt.Rows(i)("fldLevel")
+            Row(0) = Dt.Rows(i)("fldLevel")
+            Row(1) = Dt.Rows(i)("fldActiveCode")
             Rtn.Rows.Add(Row)
         Next
         Return Rtn

@@ -218,6 +218,7 @@ Partial Public Class fenleraservice
         Dim bool = dt.Rows.Count
         dtLevel = da.GDtTB("Select FLdLevel from TblCodeNarmafzar where fldCodeNarmafzar='" & EscapeSqlQuote(CodeMoshtari) & "'")
         Dim sal As Long, mah As Long, rooz As Long
+        Call New clShamsi().JalaliDate(Today.Year, Today.Month, Today.Day, sal, mah, rooz)
 
         If bool = 0 Then
 
