@@ -441,7 +441,7 @@ static class Tx
                 if (style != null) { o.Add(S(",")); o.AddRange(Funcs(style)); }
                 o.Add(S(")")); i = e; continue;
             }
-            if (call && (x.Is("DATEADD") || x.Is("DATEDIFF") || x.Is("DATEPART") || x.Is("DATENAME")) && t[i + 2].IsName)
+            if (call && (x.Is("DATEADD") || x.Is("DATEDIFF") || x.Is("DATEPART")) && t[i + 2].IsName)
             {
                 o.Add(Id(x.V.ToLowerInvariant())); o.Add(S("(")); o.Add(new Tok(K.Str, t[i + 2].V.ToLowerInvariant())); i += 2; continue;
             }
