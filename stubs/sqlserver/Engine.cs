@@ -202,7 +202,7 @@ class Sess
     public object ObjectId(string name, string type = null)
     {
         if (type != null && type.Trim().Equals("P", StringComparison.OrdinalIgnoreCase))
-            return Procs.Index(DbName).ContainsKey(Resolve(name).table) ? 1 : null;
+            return Procs.Index(DbName).ContainsKey(ProcKey(name)) ? 1 : null;
         var (db, t) = Resolve(name); if (db == null) return null;
         var r = RawScalar($"SELECT rowid FROM \"{db}\".sqlite_master WHERE type IN ('table','view') AND name = @n COLLATE NOCASE", new() { ["@n"] = t });
         return r == null ? null : Convert.ToInt64(r) + 1000;
@@ -421,9 +421,11 @@ class Sess
         cur = c;
     }
 
+    static string ProcKey(string name) { var k = name.Replace("[", "").Replace("]", "").Trim(); return k[(k.LastIndexOf('.') + 1)..]; }
+
     public object CallProc(string name, List<Arg> args)
     {
-        var key = name.Replace("[", "").Replace("]", ""); key = key.Substring(key.LastIndexOf('.') + 1);
+        var key = ProcKey(name);
         if (!Procs.Index(DbName).TryGetValue(key, out var file)) throw new SqlErr(2812, $"Could not find stored procedure '{name}'.");
         var def = Procs.Parse(File.ReadAllText(file));
         var c = new Ctx { Proc = key }; var temps = new List<string>();
