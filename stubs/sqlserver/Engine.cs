@@ -98,9 +98,10 @@ static class Procs
         foreach (var dir in Dirs(cat ?? ""))
         {
             if (!Directory.Exists(dir)) continue;
-            foreach (var f in Directory.GetFiles(dir, "*.sql").OrderBy(x => x, StringComparer.Ordinal))
+            var files = Directory.GetFiles(dir, "*.sql").OrderBy(x => x, StringComparer.Ordinal).ToList();
+            foreach (var f in files) d.TryAdd(Path.GetFileNameWithoutExtension(f), f);
+            foreach (var f in files)
             {
-                d.TryAdd(Path.GetFileNameWithoutExtension(f), f);
                 foreach (var line in File.ReadLines(f).Take(5))
                 {
                     var m = Regex.Match(line, @"^\s*--\s*names\s*:(.*)$", RegexOptions.IgnoreCase);
@@ -455,9 +456,9 @@ class Sess
             else if (p.Default != null) c.V[p.Name] = new Var { Type = p.Type, Val = Conv.To(p.Type, Scalar(p.Default, c)) };
             else throw new SqlErr(201, $"Procedure or function '{key}' expects parameter '{p.Name}', which was not supplied.");
         }
-        bool nc = NoCount;
+        bool nc = NoCount; var scope = ScopeId; ScopeId = DBNull.Value;
         try { Exec(def.Body, c); }
-        finally { NoCount = nc; foreach (var tn in temps) try { Raw($"DROP TABLE IF EXISTS temp.\"{tn}\""); } catch (SqliteException) { } }
+        finally { NoCount = nc; ScopeId = scope; foreach (var tn in temps) try { Raw($"DROP TABLE IF EXISTS temp.\"{tn}\""); } catch (SqliteException) { } }
         foreach (var kv in given) if (kv.Value.Out && c.V.TryGetValue(kv.Key, out var v)) kv.Value.Val = v.Val;
         return c.Ret ?? 0L;
     }

@@ -340,6 +340,7 @@ class Conn
     {
         int h = SkipHeaders(d);
         var text = Encoding.Unicode.GetString(d, h, d.Length - h);
+        s.ScopeId = DBNull.Value;
         try { s.RunBatch(text, new Ctx()); }
         catch (SqlErr e) { r.Err(e); }
         catch (Exception e) { Console.Error.WriteLine("[batch] " + e); r.Err(new SqlErr(50000, e.Message)); }
@@ -427,7 +428,7 @@ class Conn
 
     void ExecuteSql(List<Arg> args)
     {
-        var c = new Ctx();
+        var c = new Ctx(); s.ScopeId = DBNull.Value;
         var decl = args.Count > 1 ? Conv.Str(args[1].Val) ?? "" : "";
         var types = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
         foreach (var p in Tx.SplitCommas(Lex.Run(decl)))
