@@ -88,7 +88,7 @@ class TI
             case 0x3D: return D1900.AddDays(r.ReadInt32()).AddMilliseconds(Math.Round(r.ReadUInt32() * 10 / 3.0));
             case 0x1F: return null;
         }
-        if (Plp || Chars && T is 0xE7 or 0xA7 or 0xEF or 0xAF || T is 0xA5 or 0xAD || T is 0x23 or 0x63 or 0x22)
+        if (T is 0xE7 or 0xA7 or 0xEF or 0xAF or 0xA5 or 0xAD or 0x23 or 0x63 or 0x22)
         {
             byte[] data;
             if (Plp)
@@ -98,8 +98,8 @@ class TI
             }
             else if (T is 0x23 or 0x63 or 0x22)
             {
-                int tp = r.ReadByte(); if (tp == 0) return null; r.ReadBytes(tp); r.ReadBytes(8);
-                data = r.ReadBytes(r.ReadInt32());
+                int n = r.ReadInt32(); if (n == -1) return null;
+                data = r.ReadBytes(n);
             }
             else { int n = r.ReadUInt16(); if (n == 0xFFFF) return null; data = r.ReadBytes(n); }
             if (!Chars) return data;
