@@ -633,11 +633,9 @@ class Sess
     }
 
     // ---- running one statement on SQLite ----
-    public List<object[]> Run(List<Tok> t, Ctx c, bool capture, bool rewritten = false)
+    // Variables become SQLite parameters (@v_name); table variables become their temp tables.
+    (string, Dictionary<string, object>) Bind(List<Tok> rt, Ctx c)
     {
-        cur = c;
-        var hints = t[0].Is("SELECT") ? Hints(t, c) : null;
-        var rt = rewritten ? t : Tx.Rewrite(t.ToList(), this);
         var ps = new Dictionary<string, object>(); var o = new List<Tok>();
         foreach (var x in rt)
         {
@@ -661,7 +659,41 @@ class Sess
             }
             ps[pn] = val ?? DBNull.Value; o.Add(new Tok(K.Id, pn));
         }
-        var sql = Lex.Emit(o);
+        return (Lex.Emit(o), ps);
+    }
+
+    // Declared types of the columns that MIN/MAX/SUM items aggregate, from a LIMIT 0 probe of the same FROM/WHERE.
+    void AggregateTypes(List<Tok> t, List<(string name, string hint, List<Tok> agg)> hints, Ctx c)
+    {
+        if (hints == null || !hints.Any(h => h.hint == null && h.agg != null)) return;
+        int from = Tx.Find(t, 1, t.Count, "FROM"); if (from < 0) return;
+        int end = Tx.Find(t, from, t.Count, "GROUP", "HAVING", "ORDER", "UNION"); if (end < 0) end = t.Count;
+        var idx = hints.Select((h, i) => (h, i)).Where(x => x.h.hint == null && x.h.agg != null).ToList();
+        var q = new List<Tok> { new(K.Id, "SELECT") };
+        foreach (var (h, i) in idx) { if (q.Count > 1) q.Add(new Tok(K.Sym, ",")); q.AddRange(h.agg); }
+        q.AddRange(Tx.Sl(t, from, end)); q.Add(new Tok(K.Id, "LIMIT")); q.Add(new Tok(K.Num, "0"));
+        try
+        {
+            var (sql, ps) = Bind(Tx.Rewrite(q, this), c);
+            using var cmd = Db.CreateCommand(); cmd.CommandText = sql;
+            foreach (var kv in ps) cmd.Parameters.AddWithValue(kv.Key, kv.Value);
+            using var rd = cmd.ExecuteReader();
+            for (int k = 0; k < idx.Count; k++)
+            {
+                var d = rd.GetDataTypeName(k);
+                if (d.Length > 0 && d != d.ToUpperInvariant()) hints[idx[k].i] = (hints[idx[k].i].name, d, null);
+            }
+        }
+        catch (SqliteException) { }
+    }
+
+    public List<object[]> Run(List<Tok> t, Ctx c, bool capture, bool rewritten = false)
+    {
+        cur = c;
+        var hints = t[0].Is("SELECT") ? Hints(t, c) : null;
+        if (!capture && Out != null) AggregateTypes(t, hints, c);
+        var rt = rewritten ? t : Tx.Rewrite(t.ToList(), this);
+        var (sql, ps) = Bind(rt, c);
         for (int attempt = 0; ; attempt++)
         {
             try
@@ -678,7 +710,7 @@ class Sess
                     var cols = new List<Col>(); System.Data.DataTable st = null;
                     for (int i = 0; i < rd.FieldCount; i++)
                     {
-                        var h = hints != null && hints.Count == rd.FieldCount ? hints[i] : (rd.GetName(i), null);
+                        var h = hints != null && hints.Count == rd.FieldCount ? hints[i] : (rd.GetName(i), null, null);
                         var decl = rd.GetDataTypeName(i);
                         if (decl == "INTEGER" && (st ??= rd.GetSchemaTable()).Rows[i]["BaseTableName"] is string bt && bt.Length > 0)
                             decl = IdentityType(st.Rows[i]["BaseCatalogName"] as string, bt, st.Rows[i]["BaseColumnName"] as string) ?? decl;
@@ -721,6 +753,15 @@ class Sess
         return new SqlErr(m.Contains("Conversion failed") ? 245 : 50000, x.Success ? x.Groups[1].Value : m);
     }
 
+    // MIN(col) / MAX(col) / SUM(col), also inside ISNULL(..., x): the column reference, else null.
+    static List<Tok> AggColumn(List<Tok> e)
+    {
+        if (e.Count > 3 && e[0].Is("ISNULL") && e[1].Is("(") && Tx.Match(e, 1) == e.Count - 1) return AggColumn(Tx.SplitCommas(Tx.Sl(e, 2, e.Count - 1))[0]);
+        if (e.Count < 4 || !(e[0].Is("MIN") || e[0].Is("MAX") || e[0].Is("SUM")) || !e[1].Is("(") || Tx.Match(e, 1) != e.Count - 1) return null;
+        var inner = Tx.Sl(e, 2, e.Count - 1);
+        return inner.Count % 2 == 1 && inner.Where((x, i) => i % 2 == 0 ? x.IsName : x.Is(".")).Count() == inner.Count ? inner : null;
+    }
+
     static string Hint(List<Tok> e, Ctx c)
     {
         if (e.Count == 0) return null;
@@ -743,12 +784,12 @@ class Sess
     }
 
     // (name, type hint) for each item of the outer select list, or null when it cannot tell.
-    List<(string, string)> Hints(List<Tok> t, Ctx c)
+    List<(string name, string hint, List<Tok> agg)> Hints(List<Tok> t, Ctx c)
     {
         int a = 1; if (a < t.Count && (t[a].Is("DISTINCT") || t[a].Is("ALL"))) a++;
         if (a < t.Count && t[a].Is("TOP")) a += t[a + 1].Is("(") ? Tx.Match(t, a + 1) - a + 1 : 2;
         int end = Tx.Find(t, a, t.Count, "FROM", "INTO", "WHERE", "GROUP", "ORDER", "UNION", "EXCEPT", "INTERSECT"); if (end < 0) end = t.Count;
-        var r = new List<(string, string)>();
+        var r = new List<(string, string, List<Tok>)>();
         foreach (var it in Tx.SplitCommas(Tx.Sl(t, a, end)))
         {
             if (it.Count == 0 || it[^1].Is("*")) return null;
@@ -757,7 +798,7 @@ class Sess
             else if (e.Count > 1 && e[^1].IsName && !e[^1].Is("END") && !e[^2].Is(".") && (e[^2].Is(")") || e[^2].IsName || e[^2].K is K.Str or K.Num or K.Var)) { name = e[^1].V; e = Tx.Sl(e, 0, e.Count - 1); }
             else if (e.Count > 2 && e[0].IsName && e[1].Is("=")) { name = e[0].V; e = Tx.Sl(e, 2, e.Count); }
             if (name == null) name = e.Count % 2 == 1 && e.Where((x, i) => i % 2 == 0 ? x.IsName : x.Is(".")).Count() == e.Count ? e[^1].V : "";
-            r.Add((name, Hint(e, c)));
+            r.Add((name, Hint(e, c), AggColumn(e)));
         }
         return r;
     }
