@@ -42,8 +42,6 @@ cat > "$KRB5_KDC_PROFILE" <<CONF
   kdc = FILE:$krb/kdc.log
 CONF
 touch "$krb/kadm5.acl"
-# kadmin.local comes with krb5-admin-server (its service is not used).
-command -v kadmin.local >/dev/null || DEBIAN_FRONTEND=noninteractive apt-get install -y -qq krb5-admin-server >/dev/null
 if [ ! -f "$krb/principal" ]; then
   kdb5_util create -s -P standin-master -r "$realm" >/dev/null
   kadmin.local -q "addprinc -pw standin-pw $user" >/dev/null 2>&1
