@@ -372,7 +372,7 @@ Partial Public Class fenleraservice
         mysql = "Select fldCodeMoshtari From TblMain where FldImei='" & SafeSql(imei) & "'"
         Dim fldCodeMoshtari As String = cls.SingleSelect(mysql, cn)
 
-        If fldCodeMoshtari.Length > 0 Then
+        If Len(fldCodeMoshtari) > 0 Then
             mysql = "Select * From TblVideoLink where fldVaziat=1"
             Dim dt As DataTable = cls.GDtTB(mysql, cn)
 

@@ -923,6 +923,7 @@ static class Conv
                 if (v is long) return v;
                 if (v is double d) return (long)Math.Truncate(d);
                 var s = Str(v).Trim();
+                if (s.Length == 0) return 0L; // SQL Server converts '' to 0
                 if (long.TryParse(s, NumberStyles.AllowLeadingSign, Inv, out var l)) return l;
                 if (decimal.TryParse(s, NumberStyles.Float, Inv, out var dm) && b != "int") return (long)Math.Truncate(dm);
                 throw new SqlErr(245, $"Conversion failed when converting the nvarchar value '{s}' to data type {b}.");

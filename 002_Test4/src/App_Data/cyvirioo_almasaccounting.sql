@@ -64,3 +64,6 @@ GO
 -- Server address for the desktop program (GetIP)
 CREATE TABLE tblSetting(IP nvarchar(100), fldFrame int, fldPort int, Pass nvarchar(100));
 GO
+-- Ads of the desktop program (GetTabligh)
+CREATE TABLE tblTabligh(ID int IDENTITY(1,1) PRIMARY KEY, fldOnvan nvarchar(200), fldMatn nvarchar(1000), fldLink nvarchar(500));
+GO

@@ -12,3 +12,10 @@ CREATE TABLE tblLinkeBackupUser(ID int IDENTITY(1,1) PRIMARY KEY, fldShomareMosh
 CREATE TABLE tblLogBelnenoDesk(fldCodeMoshtari nvarchar(50));
 CREATE TABLE tblSharingDesk(Id bigint IDENTITY(1,1) PRIMARY KEY, fldHostID nvarchar(100), flddatetime datetime DEFAULT GETDATE());
 GO
+-- Distribution devices and the address of each one's database (ConnectionTozie, TozieTokenConnection*, GetTozieTokenData)
+CREATE TABLE TblMainTozie(ID bigint IDENTITY(1,1) PRIMARY KEY, fldImei nvarchar(50), fldCodeMoshtari nvarchar(50), FldAddress nvarchar(500));
+GO
+-- Ads for the visitors' app (GetNotification2)
+CREATE TABLE TblTablighVisitor(Id bigint IDENTITY(1,1) PRIMARY KEY, FldTitle nvarchar(200), FldMessage nvarchar(1000), FldDate nvarchar(20), FldTime nvarchar(20),
+  FldVaziat int DEFAULT 0, FldDateEnd nvarchar(20), FldTimeEnd nvarchar(20), FldLink nvarchar(500), FldType int);
+GO

@@ -8,3 +8,6 @@ GO
 CREATE TABLE TblVersion(FldType nvarchar(20), FldVersion nvarchar(20), FldLink nvarchar(500));
 CREATE TABLE tblFtpPic(Id int IDENTITY(1,1) PRIMARY KEY, fldFtpAddress nvarchar(200), fldCodeMoshtari nvarchar(50), fldUsername nvarchar(100), fldPassword nvarchar(100), fldLink nvarchar(500), fldType nvarchar(20));
 GO
+-- Training videos of the Android app, shown while fldVaziat=1 (GetVideoAmoozesh)
+CREATE TABLE TblVideoLink(Id int IDENTITY(1,1) PRIMARY KEY, fldTitle nvarchar(200), fldLink nvarchar(500), fldVaziat int DEFAULT 1);
+GO

@@ -18,3 +18,32 @@ CREATE TABLE tblShopState(ID int IDENTITY(1,1) PRIMARY KEY, fldName nvarchar(50)
 CREATE TABLE tblShopCity(ID int IDENTITY(1,1) PRIMARY KEY, fldStateId int, fldName nvarchar(50));
 CREATE TABLE TblShopSmsServer(fldUsername nvarchar(50), fldPassword nvarchar(50), fldNumberSender nvarchar(20));
 GO
+
+-- Android visitor app (J10-J16): device slots and settings, goods, customers, uploads
+CREATE TABLE TblSetting(FldId bigint IDENTITY(1,1) PRIMARY KEY, FldImei nvarchar(50), FldC_Visitor nvarchar(50), FldN_Visitor nvarchar(100), fldToken nvarchar(500),
+  FldDastrasiAshkhas int, FldDastrasiKala int);
+CREATE TABLE tblTafzili(fldCodeTafzili nvarchar(50), fldSharheTafzili nvarchar(200), fldCodeGroup nvarchar(50), fldCodeVisitor nvarchar(50), fldMande bigint DEFAULT 0, fldDateUpdate datetime DEFAULT GETDATE());
+CREATE TABLE tblKala(fldCodeKala nvarchar(50), fldNameKala nvarchar(200), fldTedadJoz int DEFAULT 1, fldCodeGroup nvarchar(50), fldMojoodi bigint DEFAULT 0, fldDateUpdate datetime DEFAULT GETDATE());
+CREATE TABLE tblDaftarcheTell(fldIdDaftarche bigint, fldCodeTafzili nvarchar(50), fldName nvarchar(100), fldShomare nvarchar(50));
+CREATE TABLE tblPishPishFaktor(ID bigint IDENTITY(1,1) PRIMARY KEY, fldRadif nvarchar(20), fldCodeAnbar nvarchar(20), fldShomareFactor nvarchar(50), fldNahveTasvie nvarchar(20),
+  fldCodeTafsili nvarchar(50), fldCodeKala nvarchar(50), fldSharhKala nvarchar(200), fldFeeJoz nvarchar(20), fldTedadJoz nvarchar(20), fldTedadCarton nvarchar(20), fldDate nvarchar(20),
+  fldLat nvarchar(30), fldLon nvarchar(30), fldCodeVasete nvarchar(50), fldTozihat nvarchar(500), fldTozihatRecord nvarchar(500), fldShomareFactorReal nvarchar(50));
+CREATE TABLE tblTempDaryaft(ID bigint IDENTITY(1,1) PRIMARY KEY, fldShomareDaryaft int, fldMablaghDaryafti nvarchar(30), FldMablaghTakhfif nvarchar(30), FldSharhTakhfif nvarchar(500),
+  fldShomareSanad int, fldCodeTafzili nvarchar(50), fldSharh nvarchar(500), fldCodeVaste nvarchar(50), fldCodeSandoogh nvarchar(20), fldCodeBank nvarchar(20), fldDateDaryaft nvarchar(20),
+  fldType nvarchar(20), fldShomareDaryaftReal nvarchar(50), fldShomareCheck int);
+CREATE TABLE tblTempCheckDaryafti(ID bigint IDENTITY(1,1) PRIMARY KEY, fldShomareCheck nvarchar(50), fldShomareHesab nvarchar(50), fldDateSarResid nvarchar(20), fldCodeBank nvarchar(20),
+  fldShobe nvarchar(100), fldMablagh nvarchar(30), fldCodesahebecheck nvarchar(50), fldShomareDaryafti nvarchar(50), fldSharhDaryaft nvarchar(500), fldCodeVaste nvarchar(50));
+GO
+-- Reports, notifications and distribution (J17-J19): sales invoice rows, ledger rows, notifications to visitors,
+-- delivery groups (Havale) of invoices per driver, driver device slots and pending driver registrations
+CREATE TABLE tblRizeForoosh(ID bigint IDENTITY(1,1) PRIMARY KEY, fldShomareFactor bigint, fldDate bigint, fldCodeTafsili bigint, fldCodeVasete bigint, fldCodeKala bigint,
+  fldSharhKala nvarchar(250), fldTedadJoz decimal(18,3), fldFeeJoz decimal(18,0), fldFeeKol decimal(18,0));
+CREATE TABLE tblRizeSanad(ID bigint IDENTITY(1,1) PRIMARY KEY, fldShomareSanad bigint, fldDate bigint, fldCodeTafzili nvarchar(50), fldCodeVasete bigint, fldSharh nvarchar(250),
+  fldBedehkar decimal(18,0), fldBestankar decimal(18,0));
+CREATE TABLE tblSendNotification(Id bigint IDENTITY(1,1) PRIMARY KEY, fldCodeVasete bigint, fldImei nvarchar(50), fldTitle nvarchar(200), fldMatn nvarchar(1000), fldVaziat int DEFAULT 0);
+CREATE TABLE cyvirioo_majidfenlera.tblHavaleGroohi(ID bigint IDENTITY(1,1) PRIMARY KEY, fldShomareHavale bigint, fldShomareFactor bigint, fldCodeRanande bigint, fldDate bigint,
+  fldVaziat int DEFAULT 0, fldDateUpdate datetime DEFAULT GETDATE());
+CREATE TABLE tblSettingTozie(FldId bigint IDENTITY(1,1) PRIMARY KEY, FldImei nvarchar(50), FldN_Ranandeh nvarchar(100), fldToken nvarchar(500));
+CREATE TABLE cyvirioo_majidfenlera.tblSettingMovaghatTozie(ID bigint IDENTITY(1,1) PRIMARY KEY, fldTokenId nvarchar(50), fldNameRanande nvarchar(100), fldVaziat int,
+  fldSharh nvarchar(200), fldTokenPush nvarchar(500));
+GO
