@@ -253,7 +253,7 @@ WHERE TokenHash=@tokenHash AND RevokedAt IS NULL AND ExpiresAt > GETDATE();"
         End Select
     End Function
     Private Function TicketBelongsToCustomer(conn As SqlConnection, ticketId As Long, codeMoshtari As String) As Boolean
-        Using c As New SqlCommand("SELECT COUNT(1) FROM cyvirioo_ixdalia.tblMainTicket WHERE id=@id AND fldCodeMoshtari=@code;", conn)
+        Using c As New SqlCommand("SELECT COUNT(1) FROM cyvirioo_almasaccounting.tblMainTicket WHERE id=@id AND fldCodeMoshtari=@code;", conn)
             c.Parameters.Add("@id", SqlDbType.BigInt).Value = ticketId
             c.Parameters.Add("@code", SqlDbType.NVarChar, 100).Value = codeMoshtari
             ' True when at least one ticket row has both this id and this customer code.

@@ -619,7 +619,7 @@ VALUES(@tokenHash,@mobile,@activeCode,GETDATE(),DATEADD(DAY,@validityDays,GETDAT
             ' This runs before the query, so the list reflects any tickets it has just closed.
             AutoCloseUnansweredTickets()
 
-            Dim sql As String = "SELECT id, fldOnvan, fldDate, fldTime, fldVaziat, fldNoe FROM draravio_almasaccounting.tblMainTicket WHERE fldCodeMoshtari=@code"
+            Dim sql As String = "SELECT id, fldOnvan, fldDate, fldTime, fldVaziat, fldNoe FROM cyvirioo_almasaccounting.tblMainTicket WHERE fldCodeMoshtari=@code"
             If Not IncludeClosed Then
                 ' ISNULL makes a NULL status count as open, so such tickets appear even when
                 ' closed tickets are excluded.

@@ -67,3 +67,45 @@ GO
 -- Ads of the desktop program (GetTabligh)
 CREATE TABLE tblTabligh(ID int IDENTITY(1,1) PRIMARY KEY, fldOnvan nvarchar(200), fldMatn nvarchar(1000), fldLink nvarchar(500));
 GO
+
+-- Support tickets (J2, J3)
+CREATE TABLE cyvirioo_almasaccounting.tblMainTicket(
+    id bigint IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    fldCodeMoshtari nvarchar(100),
+    fldOnvan nvarchar(500),
+    fldDate bigint,
+    fldTime datetime DEFAULT(GETDATE()),
+    fldVaziat nvarchar(20),
+    fldNoe nvarchar(20),
+    fldKarbar nvarchar(100));
+GO
+CREATE TABLE cyvirioo_almasaccounting.tblRizeTicket(
+    id bigint IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    fldTicketID bigint,
+    fldCodeMoshtari nvarchar(100),
+    fldMatn nvarchar(max),
+    fldPath nvarchar(500),
+    fldDate bigint,
+    fldTime datetime DEFAULT(GETDATE()),
+    fldVaziat nvarchar(20),
+    fldType nvarchar(20),
+    fldKarbar nvarchar(100));
+GO
+CREATE TABLE cyvirioo_majidfenlera.tblTicket(
+    fldCodeMoshtari nvarchar(100),
+    fldMatn nvarchar(max),
+    fldPath nvarchar(500),
+    fldOnvan nvarchar(500),
+    fldDate bigint,
+    fldVaziat nvarchar(20),
+    fldKarbar nvarchar(100),
+    fldNoe nvarchar(20));
+GO
+-- Ticket login: the mobiles of a customer's support contacts (J1)
+CREATE TABLE dbo.tblLevelSupport(
+    fldCodeMoshtari nvarchar(50),
+    fldName nvarchar(100),
+    fldSemat nvarchar(100),
+    fldLevel nvarchar(30),
+    fldMobile nvarchar(20));
+GO

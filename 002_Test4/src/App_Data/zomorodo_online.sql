@@ -11,3 +11,11 @@ GO
 -- Training videos of the Android app, shown while fldVaziat=1 (GetVideoAmoozesh)
 CREATE TABLE TblVideoLink(Id int IDENTITY(1,1) PRIMARY KEY, fldTitle nvarchar(200), fldLink nvarchar(500), fldVaziat int DEFAULT 1);
 GO
+
+-- The upload FTP server (GetFTP, ticket attachments)
+CREATE TABLE zomorodo_user.TblMainFTP(
+    Id bigint IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    fldAddressFtp nvarchar(200),
+    fldUser nvarchar(100),
+    fldPass nvarchar(100));
+GO
