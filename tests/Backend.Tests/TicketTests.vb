@@ -239,6 +239,9 @@ Public Class TicketTests
         Assert.Equal("voice.ogg", item("AttachmentName")) : Assert.Contains("/TicketAttachment.ashx?token=", CStr(item("AttachmentUrl")))
         Dim d = Download(tok, id, msg)
         Assert.Equal({"True", "voice", Convert.ToBase64String(ogg)}, {d("Success"), d("FileName"), d("ContentBase64")}.Select(Function(x) CStr(x)))
+        Using wc As New Net.WebClient()
+            Assert.Equal(ogg, wc.DownloadData(CStr(item("AttachmentUrl"))))
+        End Using
         Assert.Equal("این پیام پیوستی ندارد.", Download(tok, id, Messages(tok, id)(0)("Id"))("Message"))
         Dim a = Rows(CallMethod("AdminDownloadTicketAttachment", "AdminToken", Admin, "TicketId", id, "MessageId", msg))(0)
         Assert.Equal({"true", "voice", "application/octet-stream", Convert.ToBase64String(ogg)}, {a("Success"), a("FileName"), a("ContentType"), a("ContentBase64")})

@@ -1,0 +1,1 @@
+<%@ WebHandler Language="VB" CodeBehind="TicketAttachment.ashx.vb" Class="Test4.TicketAttachment" %>
