@@ -105,6 +105,11 @@ Public Class BankWebinarShopTests
         Assert.Contains("""FldMobile"":""" & M, CallMethod("GetShopData", "TblName", "TblUser", "CodeShop", S))
         Assert.Contains("td state", CallMethod("GetShopData", "TblName", "TblState", "CodeShop", S))
         Assert.Equal("No Result", CallMethod("GetShopData", "TblName", "TblNone", "CodeShop", S))
+        Sql("td_shop1", "INSERT INTO tblKala(fldCodeKala, fldNameKala, fldMojoodi) VALUES('k1', N'td tea', 5), ('k2', N'td none', 0)")
+        Dim kala = CallMethod("GetStoredShop", "NameStored", "ListKala", "CodeShop", S)
+        Assert.Contains("""fldNameKala"":""td tea""", kala)
+        Assert.DoesNotContain("td none", kala)
+        Assert.Equal("No Result", CallMethod("GetStoredShop", "NameStored", "ListOther", "CodeShop", S))
         For Each meth In {"ConnectToShop", "CheckUsernameSignUpShop", "CheckUsernameLoginShop", "CheckUserShop", "SignUpShopUser", "GetShopData", "GetStoredShop", "ShopSendSms"}
             Assert.Equal("No Result", CallMethod(meth, "CodeShop", "td-shop-none", "Number", M, "NumberOREmail", M, "Password", "pw", "TblName", "TblUser", "NameStored", "ListKala", "ToNumber", M,
                                                  "ShomareMobile", M, "Name", "", "CodeMeli", "", "DateSignUp", ""))
