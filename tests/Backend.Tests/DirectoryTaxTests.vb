@@ -73,6 +73,9 @@ Public Class DirectoryTaxTests
         Assert.Contains("""fldLink"":""http://dl.example/a""", CallMethod("GetPicFTPForAndroid", "CodeMoshtari", "td-cm-1", "Type", "android"))
         ' (its setOutput sits in a Try: under Mono a request's first Response.End there may let the declared return follow)
         Assert.StartsWith("No Result", CallMethod("GetPicFTPForAndroid", "CodeMoshtari", "td-cm-none", "Type", "android"))
+        ' the upload FTP server's row, the same as the ticket tests' one
+        Sql(Zo, "IF NOT EXISTS (SELECT 1 FROM zomorodo_user.TblMainFTP) INSERT INTO zomorodo_user.TblMainFTP(fldAddressFtp,fldUser,fldPass) VALUES('ftp://127.0.0.1:2121/','ftpuser','ftppass')")
+        Assert.Contains("<fldAddressFtp>ftp://127.0.0.1:2121/</fldAddressFtp>", CallMethod("GetFTP"))
         Assert.Equal("Insert OK", Xml(CallMethod("SaveLogBelnenoDesk", "fldCodeMoshtari", "td-desk-1")))
         Assert.Equal(1, Sql(Co, "SELECT COUNT(*) FROM tblLogBelnenoDesk WHERE fldCodeMoshtari='td-desk-1'").Rows(0)(0))
         Assert.Equal("Insert OK", Xml(CallMethod("SaveSharingDesk", "fldHostID", "td-host-77")))
