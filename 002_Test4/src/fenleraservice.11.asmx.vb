@@ -477,7 +477,7 @@ Partial Public Class fenleraservice
             IdMin = dt.Rows(0)("FldId").ToString
             ssss = "Update tblSetting Set fldImei='" & Replace(fldTokenId, "'", "''") & "',FldN_Visitor=N'" & Replace(NameVisitor, "'", "''") & "',fldToken='" & Replace(fldTokenPush, "'", "''") & "' Where len(fldImei)<15 and FldId=" & IdMin
             class1.gAp(ssss, strConnection)
-            ssss = "Update draravio_majidfenlera.tblSettingMovaghat Set fldVaziat=1 where fldTokenId='" & Replace(fldTokenId, "'", "''") & "'"
+            ssss = "Update zomorodo_majidfenlera.tblSettingMovaghat Set fldVaziat=1 where fldTokenId='" & Replace(fldTokenId, "'", "''") & "'"
             class1.gAp(ssss, strConnection)
             IsTrue = True
             Return True
@@ -502,7 +502,7 @@ Partial Public Class fenleraservice
             IdMin = dt.Rows(0)("FldId").ToString
             ssss = "Update tblSetting Set fldImei='" & Replace(fldTokenId, "'", "''") & "',FldN_Visitor=N'" & Replace(NameVisitor, "'", "''") & "' Where len(fldImei)<15 and FldId=" & IdMin
             class1.gAp(ssss, strConnection)
-            ssss = "Update draravio_majidfenlera.tblSettingMovaghat Set fldVaziat=1 where fldTokenId='" & Replace(fldTokenId, "'", "''") & "'"
+            ssss = "Update zomorodo_majidfenlera.tblSettingMovaghat Set fldVaziat=1 where fldTokenId='" & Replace(fldTokenId, "'", "''") & "'"
             class1.gAp(ssss, strConnection)
             IsTrue = True
             Return True
@@ -547,7 +547,7 @@ Partial Public Class fenleraservice
             ssss = "Update tblSetting Set fldImei='" & Replace(fldTokenId, "'", "''") & "',FldC_Visitor='" & Replace(CodeVisitor, "'", "''") & "',FldN_Visitor=N'" & Replace(NameVisitor, "'", "''") & "' Where FldImei='" & Replace(fldTokenId, "'", "''") & "'"
             class1.gAp(ssss, strConnection)
         End If
-        ssss = "Update draravio_majidfenlera.tblSettingMovaghat Set fldVaziat=1 where fldTokenId='" & Replace(fldTokenId, "'", "''") & "'"
+        ssss = "Update zomorodo_majidfenlera.tblSettingMovaghat Set fldVaziat=1 where fldTokenId='" & Replace(fldTokenId, "'", "''") & "'"
         class1.gAp(ssss, strConnection)
         IsTrue = True
         Return True

@@ -182,6 +182,8 @@ SELECT @level AS SupportLevel,@limit AS MonthlyLimit,@used AS UsedCount,
     Private Sub setOutput(Output As String)
         Context.Response.Clear()
         Context.Response.Write(Output)
+        Context.Response.Flush()
+        Context.Response.SuppressContent = True
         Context.Response.End()
     End Sub
     <WebMethod()>

@@ -258,6 +258,10 @@ static class Tx
                 object v = x.Is("OBJECT_ID") ? s.ObjectId(args[0][0].V) : s.ColLength(args[0][0].V, args.Count > 1 ? args[1][0].V : "");
                 r.Add(v == null ? Id("NULL") : new Tok(K.Num, v.ToString())); i = e; continue;
             }
+            // A range test against text such as '12/31/2024 23:59:58' (a Date formatted by the client's culture): SQL Server
+            // reads it as a datetime (mdy), so it compares in ISO form here.
+            if (x.K == K.Str && i > 0 && t[i - 1].V is ">" or "<" or ">=" or "<=" && System.Text.RegularExpressions.Regex.IsMatch(x.V, @"^\d{1,2}/\d{1,2}/\d{4}( |$)")
+                && Conv.Date(x.V) is DateTime md) { r.Add(new Tok(K.Str, Conv.Fmt(md))); continue; }
             r.Add(x);
         }
         return r;

@@ -19,7 +19,7 @@ CREATE TABLE tblShopCity(ID int IDENTITY(1,1) PRIMARY KEY, fldStateId int, fldNa
 CREATE TABLE TblShopSmsServer(fldUsername nvarchar(50), fldPassword nvarchar(50), fldNumberSender nvarchar(20));
 GO
 
--- Android visitor app (J10-J16): device slots and settings, goods, customers, uploads
+-- Android visitor app (J10-J16): device slots and settings, tokens, goods, customers, prices, groups, gifts, lists, uploads
 CREATE TABLE TblSetting(FldId bigint IDENTITY(1,1) PRIMARY KEY, FldImei nvarchar(50), FldC_Visitor nvarchar(50), FldN_Visitor nvarchar(100), fldToken nvarchar(500),
   FldDastrasiAshkhas int, FldDastrasiKala int);
 CREATE TABLE tblTafzili(fldCodeTafzili nvarchar(50), fldSharheTafzili nvarchar(200), fldCodeGroup nvarchar(50), fldCodeVisitor nvarchar(50), fldMande bigint DEFAULT 0, fldDateUpdate datetime DEFAULT GETDATE());
@@ -33,6 +33,32 @@ CREATE TABLE tblTempDaryaft(ID bigint IDENTITY(1,1) PRIMARY KEY, fldShomareDarya
   fldType nvarchar(20), fldShomareDaryaftReal nvarchar(50), fldShomareCheck int);
 CREATE TABLE tblTempCheckDaryafti(ID bigint IDENTITY(1,1) PRIMARY KEY, fldShomareCheck nvarchar(50), fldShomareHesab nvarchar(50), fldDateSarResid nvarchar(20), fldCodeBank nvarchar(20),
   fldShobe nvarchar(100), fldMablagh nvarchar(30), fldCodesahebecheck nvarchar(50), fldShomareDaryafti nvarchar(50), fldSharhDaryaft nvarchar(500), fldCodeVaste nvarchar(50));
+CREATE TABLE zomorodo_majidfenlera.tblSettingMovaghat(Id bigint IDENTITY(1,1) PRIMARY KEY, fldTokenId nvarchar(50), fldNameVisitor nvarchar(100), fldVaziat int,
+  fldSharh nvarchar(200), fldVersion nvarchar(20), fldVersionNumber nvarchar(20), fldDate nvarchar(20));
+CREATE TABLE tblControlPanel(fldVersionAndroid int);
+CREATE TABLE tblFee(fldCodeKala nvarchar(50), fldCodeTasvie bigint, fldFee bigint);
+CREATE TABLE tblTasvie(fldCode bigint, fldName nvarchar(100));
+CREATE TABLE tblGroupAshkhas(fldGroupId bigint, fldGroupName nvarchar(100));
+CREATE TABLE tblGroupKala(fldGroupId bigint, fldGroupName nvarchar(100));
+CREATE TABLE tblGroupDastrasi(ID bigint IDENTITY(1,1) PRIMARY KEY, fldCodeGroup bigint, fldVizitor nvarchar(50));
+CREATE TABLE tblGroupDastrasiKala(fldCodeGroup bigint, fldVizitor nvarchar(50));
+CREATE TABLE tblEshantionVisitori(fldCodeKala nvarchar(50), fldTedadEshantion int, fldCountForoosh int, fldVaziat int, fldCodeVisitor nvarchar(50), fldDateUpdate datetime DEFAULT GETDATE());
+CREATE TABLE tblEshantionTabaghati(ID bigint IDENTITY(1,1) PRIMARY KEY, fldCodeKalaForoosh nvarchar(50), fldShomareTabaghe int, fldTedadForoosh int, fldCodeKalaEshantion nvarchar(50), fldTedadEshantion int);
+CREATE TABLE tblEshantionGroupTabaghati2(ID bigint IDENTITY(1,1) PRIMARY KEY, fldCodeGroupKala bigint, fldShomareTabaghe int, fldTedadForoosh int, fldCodeGroupKalaEshantion bigint, fldTedadEshantion int);
+CREATE TABLE tblDeleteList(fldType nvarchar(50), fldCode nvarchar(50), fldDateUpdate datetime DEFAULT GETDATE());
+CREATE TABLE tblSendPics(fldCodeKala nvarchar(50), fldLink nvarchar(500));
+CREATE TABLE tblGalleryPic(fldCodeKala nvarchar(50), fldLink nvarchar(500));
+CREATE TABLE tblTanzimatAndroid(fldName nvarchar(100), fldValue nvarchar(200));
+CREATE TABLE tblSandoogh(fldCodeSandoogh bigint, fldNameSandoogh nvarchar(100));
+CREATE TABLE tblBank(fldCodeBank bigint, fldNameBank nvarchar(100));
+CREATE TABLE tblBankeMa(fldCodeHesab bigint, fldNameBank nvarchar(100), fldShomareHesab nvarchar(50));
+CREATE TABLE TblAshkhasNew(ID bigint IDENTITY(1,1) PRIMARY KEY, FldCodeTafzili nvarchar(50), fldCodeTafziliMovaghat nvarchar(50), FldSharheTafzili nvarchar(200), FldVisitor nvarchar(50),
+  FldTell nvarchar(50), FldMobile nvarchar(50), FldAddress nvarchar(500), FldCodeGroup nvarchar(50), FldCodeMeli nvarchar(20), fldCodePosti nvarchar(20), FldShomareHesab nvarchar(50),
+  FldLat nvarchar(30), FldLon nvarchar(30));
+CREATE TABLE tblTourVisitor(ID bigint IDENTITY(1,1) PRIMARY KEY, fldCodeVisitor nvarchar(50), fldCodeTafzili nvarchar(50), fldDay nvarchar(20), fldDateVisit nvarchar(20), fldType nvarchar(20));
+CREATE TABLE TblGpsVisitor(FldId bigint IDENTITY(1,1) PRIMARY KEY, FldVisitor bigint, FldTarikh bigint, FldTime bigint, FldLat nvarchar(30), FldLon nvarchar(30));
+CREATE TABLE TblGpsTozie(FldId bigint IDENTITY(1,1) PRIMARY KEY, FldRanande nvarchar(50), FldTarikh nvarchar(20), FldTime nvarchar(20), FldLat nvarchar(30), FldLon nvarchar(30));
+CREATE TABLE TblLocation(FldC_Tafzili nvarchar(50), FldLat nvarchar(30), FldLon nvarchar(30));
 GO
 -- Reports, notifications and distribution (J17-J19): sales invoice rows, ledger rows, notifications to visitors,
 -- delivery groups (Havale) of invoices per driver, driver device slots and pending driver registrations
