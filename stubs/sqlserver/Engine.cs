@@ -1061,7 +1061,7 @@ static class Fn
     // T-SQL LIKE: %, _, [abc], [a-z], [^...], case-insensitive.
     static object Like(object pat, object val, object esc)
     {
-        if (pat is DBNull || val is DBNull) return DBNull.Value;
+        if (pat is null or DBNull || val is null or DBNull) return DBNull.Value;
         string p = Conv.Str(pat), e = esc is DBNull or null ? null : Conv.Str(esc);
         var rx = LikeCache.GetOrAdd(p + "\u0001" + e, _ =>
         {
