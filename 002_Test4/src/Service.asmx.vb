@@ -235,7 +235,7 @@ Partial Public Class fenleraservice
                 oParams = Js.Deserialize(Of Object)(JsonDt)
 
                 For i = 0 To 10000
-                    If oParams(i)("FldTarikh") > 0 Then
+                    If ConvertNumbersPersian2English(CStr(oParams(i)("FldTarikh"))) > 0 Then
                         Tarikh = ConvertNumbersPersian2English(oParams(i)("FldTarikh"))
                     Else
                         Year = Date.Now.Year
@@ -249,7 +249,7 @@ Partial Public Class fenleraservice
                         End If
                         Tarikh = Year.ToString & Month.ToString & Day.ToString
                     End If
-                    If Time = "" Then
+                    If CStr(oParams(i)("FldTime")) = "" Then
                         Hour = Date.Now.Hour
                         Minu = Date.Now.Minute
                         If Hour < 10 Then
