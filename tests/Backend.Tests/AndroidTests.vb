@@ -78,6 +78,10 @@ Public Class AndroidTests
         args(7) = "3.2"
         Assert.Equal("Is Exist", CallMethod("TokenSave2", args))
         Assert.Equal("3.2|0", One("cust_tc12", "SELECT fldVersion + '|' + CAST(fldVaziat AS nvarchar) FROM zomorodo_majidfenlera.tblSettingMovaghat WHERE fldTokenId = 'tc12-device-aaaa'"))
+        ' TokenSave3 names the desktop program's edition from the licence catalog.
+        Sql("cyvirioo_almasaccounting", "INSERT INTO tblCodeNarmafzar(fldCodeNarmafzar, fldParsik) VALUES('tc12', 'ok')")
+        Assert.Equal("Parsik-Ok", CallMethod("TokenSave3", "fldTokenId", "tc12-device-bbbb", "fldNameVisitor", "Ali", "fldCodeMoshtari", "tc12"))
+        Assert.Equal("Parsik-Is Exist", CallMethod("TokenSave3", "fldTokenId", "tc12-device-bbbb", "fldNameVisitor", "Ali", "fldCodeMoshtari", "tc12"))
     End Sub
 
     <Fact>
