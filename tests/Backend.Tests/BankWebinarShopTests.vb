@@ -104,6 +104,8 @@ Public Class BankWebinarShopTests
         Assert.Equal("[{""fldCity"":""Tabriz""}]", CallMethod("GetAndroidShop", "Query", "select fldCity from tblShopAddressUser where fldUserId='7'", "CodeShop", S))
         Assert.Contains("""FldMobile"":""" & M, CallMethod("GetShopData", "TblName", "TblUser", "CodeShop", S))
         Assert.Contains("td state", CallMethod("GetShopData", "TblName", "TblState", "CodeShop", S))
+        Sql("td_shop1", "INSERT INTO tblGroupKala(fldGroupId, fldGroupName) VALUES(12, N'td tools'), (3, N'td food')")
+        Assert.Equal("[{""fldGroupId"":""12"",""fldGroupName"":""td tools""},{""fldGroupId"":""3"",""fldGroupName"":""td food""}]", CallMethod("GetShopData", "TblName", "TblGroupKala", "CodeShop", S))
         Assert.Equal("No Result", CallMethod("GetShopData", "TblName", "TblNone", "CodeShop", S))
         Sql("td_shop1", "INSERT INTO tblKala(fldCodeKala, fldNameKala, fldMojoodi) VALUES('k1', N'td tea', 5), ('k2', N'td none', 0)")
         Dim kala = CallMethod("GetStoredShop", "NameStored", "ListKala", "CodeShop", S)

@@ -71,8 +71,7 @@ Public Class DirectoryTaxTests
         Assert.Contains("""fldLink"":""http://dl.example/p""", Xml(CallMethod("GetPicFTP", "CodeMoshtari", "td-cm-1", "Type", "kala")))
         Assert.Equal("No Result", Xml(CallMethod("GetPicFTP", "CodeMoshtari", "td-cm-1", "Type", "android")))
         Assert.Contains("""fldLink"":""http://dl.example/a""", CallMethod("GetPicFTPForAndroid", "CodeMoshtari", "td-cm-1", "Type", "android"))
-        ' (its setOutput sits in a Try: under Mono a request's first Response.End there may let the declared return follow)
-        Assert.StartsWith("No Result", CallMethod("GetPicFTPForAndroid", "CodeMoshtari", "td-cm-none", "Type", "android"))
+        Assert.Equal("No Result", CallMethod("GetPicFTPForAndroid", "CodeMoshtari", "td-cm-none", "Type", "android"))
         ' the upload FTP server's row, the same as the ticket tests' one
         Sql(Zo, "IF NOT EXISTS (SELECT 1 FROM zomorodo_user.TblMainFTP) INSERT INTO zomorodo_user.TblMainFTP(fldAddressFtp,fldUser,fldPass) VALUES('ftp://127.0.0.1:2121/','ftpuser','ftppass')")
         Assert.Contains("<fldAddressFtp>ftp://127.0.0.1:2121/</fldAddressFtp>", CallMethod("GetFTP"))
