@@ -106,9 +106,8 @@ Public Class ReportTozieTests
         Sql("cyvirioo_online", "INSERT INTO TblMainTozie(fldImei, fldCodeMoshtari, FldAddress) VALUES ('', 'te-c6', '127.0.0.1]te_toz]u]p')")
         Sql("te_toz", "INSERT INTO tblSettingTozie(FldImei, FldN_Ranandeh) VALUES ('', '')")
         Assert.Equal("No Result", CallMethod("TozieSave", "fldImei", "te-driver-token-1", "fldNameRanande", "Ali", "fldCodeMoshtari", "te-no-such", "Token", "push1"))
-        ' TozieSave answers inside Try/Catch: Mono sometimes lets the method go on after Response.End and appends its XML.
-        Assert.StartsWith("Ok", CallMethod("TozieSave", "fldImei", "te-driver-token-1", "fldNameRanande", "Ali", "fldCodeMoshtari", "te-c6", "Token", "push1"))
-        Assert.StartsWith("Is Exist", CallMethod("TozieSave", "fldImei", "te-driver-token-1", "fldNameRanande", "Ali", "fldCodeMoshtari", "te-c6", "Token", "push1"))
+        Assert.Equal("Ok", CallMethod("TozieSave", "fldImei", "te-driver-token-1", "fldNameRanande", "Ali", "fldCodeMoshtari", "te-c6", "Token", "push1"))
+        Assert.Equal("Is Exist", CallMethod("TozieSave", "fldImei", "te-driver-token-1", "fldNameRanande", "Ali", "fldCodeMoshtari", "te-c6", "Token", "push1"))
         Assert.Equal("No Result", CallMethod("GetVaziatTozie", "Imei", "te-driver-token-1"))
 
         Assert.Contains(">OK<", CallMethod("GetTozieTokenData", "CodeMoshtari", "te-c6", "NameRanande", "Ali", "TokenId", "te-driver-token-1", "TokenPush", "push1"))
