@@ -175,7 +175,7 @@ Partial Public Class fenleraservice
         Dim GConn = New SqlConnection
         Dim GCommand = New SqlCommand
         DbArray(0) = MyIp
-        DbArray(1) = "draravio_online"
+        DbArray(1) = "zomorodo_online"
         DbArray(2) = "fenlera"
         DbArray(3) = "YOUR_DB_PASSWORD"
         Str1 = "Data Source={0};Initial Catalog={1};Persist Security Info=True;User ID={2};Password={3};Max Pool Size=500;"
@@ -243,7 +243,7 @@ Partial Public Class fenleraservice
         Dim GConn = New SqlConnection
         Dim GCommand = New SqlCommand
         DbArray(0) = MyIp
-        DbArray(1) = "draravio_online"
+        DbArray(1) = "zomorodo_online"
         DbArray(2) = "fenlera"
         DbArray(3) = "YOUR_DB_PASSWORD"
         Str1 = "Data Source={0};Initial Catalog={1};Persist Security Info=True;User ID={2};Password={3};Max Pool Size=500;"
@@ -308,7 +308,7 @@ Partial Public Class fenleraservice
         Dim GConn = New SqlConnection
         Dim GCommand = New SqlCommand
         DbArray(0) = MyIp
-        DbArray(1) = "draravio_online"
+        DbArray(1) = "zomorodo_online"
         DbArray(2) = "fenlera"
         DbArray(3) = "YOUR_DB_PASSWORD"
         Str1 = "Data Source={0};Initial Catalog={1};Persist Security Info=True;User ID={2};Password={3};Max Pool Size=500;"

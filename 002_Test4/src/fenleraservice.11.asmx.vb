@@ -406,7 +406,7 @@ Partial Public Class fenleraservice
         Dim Arr(4) As String
 
         Arr(0) = MyIp
-        Arr(1) = "draravio_online"
+        Arr(1) = "zomorodo_online"
         Arr(2) = "fenlera"
         Arr(3) = "YOUR_DB_PASSWORD"
 
@@ -434,7 +434,7 @@ Partial Public Class fenleraservice
         IsTrue = False
 
         Arr(0) = MyIp
-        Arr(1) = "draravio_online"
+        Arr(1) = "zomorodo_online"
         Arr(2) = "fenlera"
         Arr(3) = "YOUR_DB_PASSWORD"
         strConnection = "Data Source={0};Initial Catalog={1};Persist Security Info=True;User ID={2};Password={3};Max Pool Size=500;"

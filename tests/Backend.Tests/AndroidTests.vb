@@ -22,8 +22,7 @@ Public Class AndroidTests
 
     <Fact>
     Public Sub FreeSlotIsClaimedOnceAndActivatesTheToken()
-        Sql("draravio_online", $"INSERT INTO TblMain(fldImei, fldCodeMoshtari, FldAddress) VALUES('1', 'tc10', '{Addr("cust_tc10")}')")
-        Sql("zomorodo_online", $"INSERT INTO TblMain(FldImei, fldCodeMoshtari, FldAddress) VALUES('tc10-device-aaaa', 'tc10', '{Addr("cust_tc10")}')")
+        Sql("zomorodo_online", $"INSERT INTO TblMain(FldImei, fldCodeMoshtari, FldAddress) VALUES('1', 'tc10', '{Addr("cust_tc10")}')")
         Sql("cust_tc10", "INSERT INTO TblSetting(FldImei) VALUES('1')")
         Assert.Equal("Ok", CallMethod("TokenSave", "fldTokenId", "tc10-device-aaaa", "fldNameVisitor", "Reza", "fldCodeMoshtari", "tc10"))
         Assert.Equal("Is Exist", CallMethod("TokenSave", "fldTokenId", "tc10-device-aaaa", "fldNameVisitor", "Reza", "fldCodeMoshtari", "tc10"))
@@ -31,23 +30,25 @@ Public Class AndroidTests
         Assert.Equal("No Active", CallMethod("GetVaziat", "fldTokenId", "tc10-device-aaaa"))
 
         Assert.Contains(">OK<", CallMethod("GetTokenData", "CodeMoshtari", "tc10", "NameVisitor", "Reza", "TokenId", "tc10-device-aaaa", "TokenPush", "push-a"))
-        Assert.Equal("tc10-device-aaaa", One("draravio_online", "SELECT fldImei FROM TblMain WHERE fldCodeMoshtari = 'tc10'"))
         Dim s = Sql("cust_tc10", "SELECT FldImei, FldN_Visitor, fldToken FROM TblSetting").Rows(0)
         Assert.Equal({"tc10-device-aaaa", "Reza", "push-a"}, s.ItemArray.Select(Function(v) v.ToString()))
-        Dim vaziat = CallMethod("GetVaziat", "fldTokenId", "tc10-device-aaaa")
-        Assert.StartsWith("[", vaziat)
-        Assert.Contains("""fldVaziat"":""1""", vaziat)
+        Assert.Contains("""fldVaziat"":""1""", CallMethod("GetVaziat", "fldTokenId", "tc10-device-aaaa"))
+        Assert.Equal("tc10", CallMethod("GetCodeMoshtari", "imei", "tc10-device-aaaa"))
 
-        ' The only slot is taken: a second device is refused and nothing changes.
+        ' The only slot is taken: a second device is refused until the first is disabled, then binds into the freed slot.
+        Assert.Equal("Ok", CallMethod("TokenSave", "fldTokenId", "tc10-device-bbbb", "fldNameVisitor", "Sara", "fldCodeMoshtari", "tc10"))
         Assert.Contains(">No Result<", CallMethod("GetTokenData", "CodeMoshtari", "tc10", "NameVisitor", "Sara", "TokenId", "tc10-device-bbbb", "TokenPush", "push-b"))
-        Assert.Equal(0, Sql("draravio_online", "SELECT * FROM TblMain WHERE fldImei = 'tc10-device-bbbb'").Rows.Count)
         Assert.Equal("No Active", CallMethod("GetVaziat", "fldTokenId", "tc10-device-bbbb"))
+        Assert.Contains(">true<", CallMethod("DisbaleVisitor", "CodeMoshtari", "tc10", "TokenId", "tc10-device-aaaa"))
+        Assert.Contains(">OK<", CallMethod("GetTokenData", "CodeMoshtari", "tc10", "NameVisitor", "Sara", "TokenId", "tc10-device-bbbb", "TokenPush", "push-b"))
+        Assert.Contains("""fldVaziat"":""1""", CallMethod("GetVaziat", "fldTokenId", "tc10-device-bbbb"))
+        Assert.Equal("tc10", CallMethod("GetCodeMoshtari", "imei", "tc10-device-bbbb"))
+        Assert.Equal("No Result", CallMethod("GetCodeMoshtari", "imei", "tc10-device-aaaa"))
     End Sub
 
     <Fact>
     Public Sub VisitorIsBoundWithItsCodeThenDisabled()
-        Sql("draravio_online", $"INSERT INTO TblMain(fldImei, fldCodeMoshtari, FldAddress) VALUES('2', 'tc11', '{Addr("cust_tc11")}')")
-        Sql("zomorodo_online", $"INSERT INTO TblMain(FldImei, fldCodeMoshtari, FldAddress) VALUES('tc11-device-aaaa', 'tc11', '{Addr("cust_tc11")}')")
+        Sql("zomorodo_online", $"INSERT INTO TblMain(FldImei, fldCodeMoshtari, FldAddress) VALUES('2', 'tc11', '{Addr("cust_tc11")}')")
         Sql("cust_tc11", "INSERT INTO TblSetting(FldImei) VALUES('2')")
         Assert.Contains(">OK<", CallMethod("GetTokenData2", "CodeMoshtari", "tc11", "NameVisitor", "Nima", "TokenId", "tc11-device-aaaa", "CodeVisitor", "7"))
         Assert.Equal("7", One("cust_tc11", "SELECT FldC_Visitor FROM TblSetting WHERE FldImei = 'tc11-device-aaaa'"))
@@ -72,7 +73,6 @@ Public Class AndroidTests
         Assert.Equal("Ok", CallMethod("SaveToken2", "Token", "t2", "Imei", "tcimei12"))
         Assert.Equal("t2", One("SampleSalesDb", "SELECT fldToken FROM TblSetting WHERE FldImei = 'tcimei12'"))
 
-        Sql("draravio_online", $"INSERT INTO TblMain(fldImei, fldCodeMoshtari, FldAddress) VALUES('3', 'tc12', '{Addr("cust_tc12")}')")
         Dim args = {"fldTokenId", "tc12-device-aaaa", "fldNameVisitor", "Ali", "fldCodeMoshtari", "tc12", "fldVersion", "3.1", "fldVersionNumber", "31", "fldDate", "14030510"}
         Assert.Equal("Ok", CallMethod("TokenSave2", args))
         args(7) = "3.2"
@@ -86,7 +86,7 @@ Public Class AndroidTests
 
     <Fact>
     Public Sub AndroidLogsAreSavedForAKnownDevice()
-        Sql("draravio_online", $"INSERT INTO TblMain(fldImei, fldCodeMoshtari, FldAddress) VALUES('tcimei13', 'tc13', '{Addr("cust_tc13")}')")
+        Sql("zomorodo_online", $"INSERT INTO TblMain(FldImei, fldCodeMoshtari, FldAddress) VALUES('tcimei13', 'tc13', '{Addr("cust_tc13")}')")
         Dim info = {"Imei", "tcimei13", "CodeVisitor", "5", "NameVisitor", "Ali", "ShomareMoshtari", "tc13", "DateVersion", "14030101",
                     "DateSetup", "14030202", "Version", "3.1", "VersionNumber", "31", "LastVersion", "3.0", "TypeVersion", "full"}
         Dim log = {"Imei", "tcimei13", "CodeVisitor", "5", "NameVisitor", "Ali", "ShomareMoshtari", "tc13", "Date1", "14030303",
@@ -95,9 +95,9 @@ Public Class AndroidTests
         Assert.Equal("Ok", CallMethod("SaveVersionAndroidInfo", info))
         Assert.Equal("Ok", CallMethod("SaveAndroidLog", log))
         Assert.Equal("Ok", CallMethod("SaveErrorSmsBank", sms))
-        Assert.Equal("3.0|full", One("draravio_online", "SELECT fldLastVersion + '|' + fldTypeVersion FROM TblVersionAndroidInfo WHERE fldImei = 'tcimei13'"))
-        Assert.Equal("crash|sync|0", One("draravio_online", "SELECT fldMessage + '|' + fldAction + '|' + CAST(fldCheck AS nvarchar) FROM draravio_user.TblAndroidLog WHERE fldImei = 'tcimei13'"))
-        Assert.Equal("bad sms|parse", One("draravio_online", "SELECT fldMessage + '|' + fldAction FROM TblErrorSms WHERE fldImei = 'tcimei13'"))
+        Assert.Equal("3.0|full", One("zomorodo_online", "SELECT fldLastVersion + '|' + fldTypeVersion FROM TblVersionAndroidInfo WHERE fldImei = 'tcimei13'"))
+        Assert.Equal("crash|sync|0", One("zomorodo_online", "SELECT fldMessage + '|' + fldAction + '|' + CAST(fldCheck AS nvarchar) FROM draravio_user.TblAndroidLog WHERE fldImei = 'tcimei13'"))
+        Assert.Equal("bad sms|parse", One("zomorodo_online", "SELECT fldMessage + '|' + fldAction FROM TblErrorSms WHERE fldImei = 'tcimei13'"))
         For Each a In {info, log, sms}
             a(1) = "tc-none"
         Next
