@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
 # Starts the back end here: the SQL Server stand-in with its Kerberos realm, the FTP server, then
-# fastcgi-mono-server4 (the site and the SMS stand-in) behind nginx on 127.0.0.1:8080.
+# fastcgi-mono-server4 (the site and the SMS stand-in) behind nginx on 127.0.0.1:8080; nginx also
+# serves the FTP server's files on 127.0.0.1:80 under /parsikdesk/, the upload host's HTTP address.
 set -e
 cd "$(dirname "$0")"
 root=$PWD run=$PWD/.run
@@ -33,6 +34,10 @@ http {
       fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
       fastcgi_pass 127.0.0.1:9001;
     }
+  }
+  server {
+    listen 127.0.0.1:80;
+    location /parsikdesk/ { alias $run/ftp/; }
   }
 }
 CONF

@@ -72,9 +72,8 @@ Public Class DirectoryTaxTests
         Assert.Equal("No Result", Xml(CallMethod("GetPicFTP", "CodeMoshtari", "td-cm-1", "Type", "android")))
         Assert.Contains("""fldLink"":""http://dl.example/a""", CallMethod("GetPicFTPForAndroid", "CodeMoshtari", "td-cm-1", "Type", "android"))
         Assert.Equal("No Result", CallMethod("GetPicFTPForAndroid", "CodeMoshtari", "td-cm-none", "Type", "android"))
-        ' the upload FTP server's row, the same as the ticket tests' one
-        Sql(Zo, "IF NOT EXISTS (SELECT 1 FROM zomorodo_user.TblMainFTP) INSERT INTO zomorodo_user.TblMainFTP(fldAddressFtp,fldUser,fldPass) VALUES('ftp://127.0.0.1:2121/','ftpuser','ftppass')")
-        Assert.Contains("<fldAddressFtp>ftp://127.0.0.1:2121/</fldAddressFtp>", CallMethod("GetFTP"))
+        ' the upload FTP server's row, which the FTP stand-in registers when the back end starts
+        Assert.Contains($"<fldAddressFtp>{Sql(Zo, "SELECT fldAddressFtp FROM zomorodo_user.TblMainFTP").Rows(0)(0)}</fldAddressFtp>", CallMethod("GetFTP"))
         Assert.Equal("Insert OK", Xml(CallMethod("SaveLogBelnenoDesk", "fldCodeMoshtari", "td-desk-1")))
         Assert.Equal(1, Sql(Co, "SELECT COUNT(*) FROM tblLogBelnenoDesk WHERE fldCodeMoshtari='td-desk-1'").Rows(0)(0))
         Assert.Equal("Insert OK", Xml(CallMethod("SaveSharingDesk", "fldHostID", "td-host-77")))

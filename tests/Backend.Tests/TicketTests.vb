@@ -1,6 +1,7 @@
 ' Support tickets (jobs J1-J3) over HTTP on the running back end. Test data: the customers' support
-' mobiles (tblLevelSupport), a support type (tblCodeNarmafzar), the upload FTP row and one attachment
-' kept by an earlier version. The OTP is read from the SMS stand-in's store, as the customer reads it.
+' mobiles (tblLevelSupport), a support type (tblCodeNarmafzar) and one attachment kept by an earlier
+' version; the FTP stand-in registers the upload FTP row itself. The OTP is read from the SMS
+' stand-in's store, as the customer reads it.
 Public Class TicketTests
     Const Ca = "cyvirioo_almasaccounting", Admin = "local-admin-token"
     Const BadOtp = "کد تایید نامعتبر یا منقضی شده است.", NoSession = "نشست کاربری نامعتبر است یا مشتری انتخاب نشده است.", NotFound = "تیکت مورد نظر یافت نشد."
@@ -147,21 +148,24 @@ Public Class TicketTests
     <Fact>
     Public Sub J2_CustomerTicketWithAttachment()
         Customer("tk-j2", "09137100004")
-        Sql("zomorodo_online", "IF NOT EXISTS (SELECT 1 FROM zomorodo_user.TblMainFTP) INSERT INTO zomorodo_user.TblMainFTP(fldAddressFtp,fldUser,fldPass) VALUES('ftp://127.0.0.1:2121/','ftpuser','ftppass')")
         Dim tok = Login("09137100004", "10.9.4.1"), png = New Byte() {&H89, &H50, &H4E, &H47, 13, 10, 26, 10, 1, 2, 3}
         Dim up = Upload(tok, "C:\shots\screen.png", png)
         Assert.True(up("Success")) : Assert.Equal("screen.png", up("FileName"))
         Dim c = Create(tok, "Printer", "It stopped", up("AttachmentToken"))
         Assert.True(c("Success"))
         Dim id = CLng(c("TicketId")), url = CStr(Sql(Ca, $"SELECT fldPath FROM cyvirioo_almasaccounting.tblRizeTicket WHERE fldTicketID={id}").Rows(0)(0))
-        Using wc As New Net.WebClient() With {.Credentials = New Net.NetworkCredential("ftpuser", "ftppass")}
-            Assert.StartsWith("ftp://127.0.0.1:2121/web-", url) : Assert.Equal(png, wc.DownloadData(url))
-        End Using
+        Assert.Matches("^http://[^/]+/parsikdesk/web-[0-9a-f]{32}\.png$", url)
         Dim t = Js("GetMyTickets", New With {.SessionToken = tok, .IncludeClosed = False})(0)
         Assert.Equal({id & "", "Printer", "new", "shekayat"}, {t("Id"), t("Subject"), t("Status"), t("Kind")}.Select(Function(x) CStr(x)))
         Assert.True(Reply(tok, id, "Still broken")("Success"))
         Dim ms = Messages(tok, id)
         Assert.Equal(2, ms.Count) : Assert.True(ms(0)("HasAttachment")) : Assert.Equal("screen.png", ms(0)("AttachmentName")) : Assert.Equal("Still broken", ms(1)("Body"))
+        ' The upload comes back byte for byte, through the service and from the HTTP address it was stored under.
+        Assert.Equal(url, ms(0)("AttachmentUrl"))
+        Assert.Equal(png, Convert.FromBase64String(Download(tok, id, CLng(ms(0)("Id")))("ContentBase64")))
+        Using wc As New Net.WebClient()
+            Assert.Equal(png, wc.DownloadData(url))
+        End Using
         Dim q = Js("GetMyTicketQuota", New With {.SessionToken = tok})
         Assert.Equal({"bronz", "5", "1", "4", "True"}, {q("SupportLevel"), q("MonthlyLimit"), q("UsedCount"), q("RemainingCount"), q("CanCreate")}.Select(Function(x) CStr(x)))
         Assert.True(Js("CloseMyTicket", New With {.SessionToken = tok, .TicketId = id})("Success"))
