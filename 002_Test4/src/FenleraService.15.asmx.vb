@@ -159,7 +159,7 @@ Partial Public Class fenleraservice
             Try
                 gc.gAp(Query, gf)
             Catch ex As Exception
-
+                setOutput("No Result")
             End Try
             setOutput("Ok")
         Else
@@ -380,7 +380,7 @@ Partial Public Class fenleraservice
 
                 DataStore = JS.Deserialize(Of Object)(JsonDt)
                 Dim dataRecord As String
-                For i = 0 To 1000
+                For i = 0 To CType(DataStore, ICollection).Count - 1
                     dataRecord = "Insert Into tblPishPishFaktor (fldRadif, fldCodeAnbar, fldShomareFactor, fldNahveTasvie, fldCodeTafsili, fldCodeKala, fldSharhKala, fldFeeJoz, fldTedadJoz, fldTedadCarton, fldDate, fldLat, fldLon, fldCodeVasete,fldTozihat,fldTozihatRecord,fldShomareFactorReal) Values (" &
                         "@FldRadif,2,@FldShomareFaktor,@FldVaziatPardakht,@FldC_Tafzili,@FldCodeKala,@FldNamekala,@FldFeeForoosh,@FldTedadDarSabadJoz,@FldTedadDarSabadKol," &
                         "@FldTarikh,@FldLat,@FldLon,@Visitor,@FldTozih,@FldTozihat,@FldShomareFactorReal)"
@@ -397,7 +397,7 @@ Partial Public Class fenleraservice
                     End Using
                 Next
             Catch ex As Exception
-
+                setOutput("No Result")
             End Try
 
             setOutput("Ok")
@@ -420,7 +420,7 @@ Partial Public Class fenleraservice
 
                 DataStore = JS.Deserialize(Of Object)(JsonDt)
                 Dim dataRecord As String
-                For i = 0 To 1000
+                For i = 0 To CType(DataStore, ICollection).Count - 1
                     dataRecord = "Insert Into tblPishPishFaktor (fldRadif, fldCodeAnbar, fldShomareFactor, fldNahveTasvie, fldCodeTafsili, fldCodeKala, fldSharhKala, fldFeeJoz, fldTedadJoz, fldTedadCarton, fldDate, fldLat, fldLon, fldCodeVasete,fldTozihat,fldTozihatRecord) Values (" &
                         "@FldRadif,2,@FldShomareFaktor,@FldVaziatPardakht,@FldC_Tafzili,@FldCodeKala,@FldNamekala,@FldFeeForoosh,@FldTedadDarSabadJoz,@FldTedadDarSabadKol," &
                         "@FldTarikh,@FldLat,@FldLon,@Visitor,@FldTozih,@FldTozihat)"
@@ -437,7 +437,7 @@ Partial Public Class fenleraservice
                     End Using
                 Next
             Catch ex As Exception
-
+                setOutput("No Result")
             End Try
 
             setOutput("Ok")
@@ -481,9 +481,10 @@ Partial Public Class fenleraservice
                 Errors = Convert.ToString(GCommand.Parameters("@strResult1").Value)
                 Dim sabad As Integer
                 sabad = CType(GCommand.Parameters("@strResult2").Value, Integer)
-                GConn.Close()
 
             Catch ex As Exception
+            Finally
+                GConn.Close()
             End Try
 
 

@@ -101,8 +101,8 @@ Partial Public Class fenleraservice
                                 sqlcom.CommandText = NameStored
                                 sqlcon.Open()
                                 result = sqlcom.ExecuteScalar()
-                                setOutput(result.ToString)
                                 sqlcon.Close()
+                                setOutput(If(result, "No Result").ToString)
                             Case 2
 
                                 sqlcom.Parameters.AddWithValue("@CodeVizitor", DT.Rows(0)("FldC_Visitor"))
@@ -152,10 +152,13 @@ Partial Public Class fenleraservice
                 sqlcon.Close()
             End If
             sqlcon.Open()
-            read = sqlcom.ExecuteReader
             Dim dtResult As New DataTable
-            dtResult.Load(read)
-            sqlcon.Close()
+            Try
+                read = sqlcom.ExecuteReader
+                dtResult.Load(read)
+            Finally
+                sqlcon.Close()
+            End Try
             Dim j As New CalvoNia.DatatableToJson
             If dtResult.Rows.Count > 0 Then
 
@@ -277,10 +280,13 @@ Partial Public Class fenleraservice
                 sqlcom.CommandTimeout = 240
                 sqlcom.CommandText = NameStored
                 sqlcon.Open()
-                read = sqlcom.ExecuteReader
                 Dim dtResult As New DataTable
-                dtResult.Load(read)
-                sqlcon.Close()
+                Try
+                    read = sqlcom.ExecuteReader
+                    dtResult.Load(read)
+                Finally
+                    sqlcon.Close()
+                End Try
                 Dim j As New CalvoNia.DatatableToJson
                 If dtResult.Rows.Count > 0 Then
 
@@ -372,10 +378,13 @@ Partial Public Class fenleraservice
                 sqlcom.CommandTimeout = 240
                 sqlcom.CommandText = NameStored
                 sqlcon.Open()
-                read = sqlcom.ExecuteReader
                 Dim dtResult As New DataTable
-                dtResult.Load(read)
-                sqlcon.Close()
+                Try
+                    read = sqlcom.ExecuteReader
+                    dtResult.Load(read)
+                Finally
+                    sqlcon.Close()
+                End Try
                 Dim j As New CalvoNia.DatatableToJson
                 If dtResult.Rows.Count > 0 Then
 

@@ -27,7 +27,7 @@ Partial Public Class fenleraservice
             Try
                 oParams = Js.Deserialize(Of Object)(JsonDt)
 
-                For i = 0 To 1000
+                For i = 0 To CType(oParams, ICollection).Count - 1
                     Str = "Insert Into TblAshkhasNew (FldCodeTafzili,FldSharheTafzili,FldVisitor,FldTell,FldMobile,FldAddress," _
                           & "FldCodeGroup,FldCodeMeli,fldCodePosti,FldShomareHesab,FldLat,FldLon) " _
                           & "Values (N'" & EscapeSql(oParams(i)("FldCodeTafzili")) & "',N'" & EscapeSql(oParams(i)("FldSharheTafzili")) & "',N'" & EscapeSql(oParams(i)("FldVisitor")) & "',N'" & EscapeSql(oParams(i)("FldTell")) & "',N'" & EscapeSql(oParams(i)("FldMobile")) & "',N'" & EscapeSql(oParams(i)("FldAddress")) & "'" _
@@ -37,7 +37,7 @@ Partial Public Class fenleraservice
                 Next
 
             Catch ex As Exception
-
+                setOutput("No Result")
             End Try
 
             setOutput("Ok")
@@ -64,7 +64,7 @@ Partial Public Class fenleraservice
             Try
                 oParams = Js.Deserialize(Of Object)(JsonDt)
 
-                For i = 0 To 1000
+                For i = 0 To CType(oParams, ICollection).Count - 1
                     StrCompare = "Select * From TblAshkhasNew Where FldCodeTafzili = '" & EscapeSql(oParams(i)("FldCodeTafzili")) & "' or fldCodeTafziliMovaghat='" & EscapeSql(oParams(i)("FldCodeTafzili")) & "'"
                     Dt = Op1.GDtTB(StrCompare, myCon)
                     If Dt.Rows.Count = 0 Then
@@ -78,7 +78,7 @@ Partial Public Class fenleraservice
                 Next
 
             Catch ex As Exception
-
+                setOutput("No Result")
             End Try
 
             setOutput("Ok")
@@ -129,9 +129,10 @@ Partial Public Class fenleraservice
                 mySqlcom.ExecuteNonQuery()
                 Result = Convert.ToString(mySqlcom.Parameters.Item("@strResult1").Value)
                 Val = mySqlcom.Parameters.Item("@strResult2").Value
-                DtResult.Close()
             Catch ex As Exception
 
+            Finally
+                DtResult.Close()
             End Try
             If Result = "Ok" Then
                 setOutput("Ok")
@@ -234,7 +235,7 @@ Partial Public Class fenleraservice
             Try
                 oParams = Js.Deserialize(Of Object)(JsonDt)
 
-                For i = 0 To 10000
+                For i = 0 To CType(oParams, ICollection).Count - 1
                     If ConvertNumbersPersian2English(CStr(oParams(i)("FldTarikh"))) > 0 Then
                         Tarikh = ConvertNumbersPersian2English(oParams(i)("FldTarikh"))
                     Else
@@ -268,7 +269,7 @@ Partial Public Class fenleraservice
                 Next
 
             Catch ex As Exception
-
+                setOutput("No Result")
             End Try
 
             setOutput("Ok")

@@ -360,7 +360,6 @@ Partial Public Class fenleraservice
                                                         VALUES        ('" & Replace(CodeMoshtari, "'", "''") & "',N'" & Replace(strMatn, "'", "''") & "',N'" & Replace(PathFile, "'", "''") & "',N'" & Replace(Onvan, "'", "''") & "'," & currentDate & ",'new','admin','" & Replace(Noe, "'", "''") & "')")
             Return 1
         Catch ex As Exception
-            MsgBox(ex.Message)
             Return -1
         End Try
     End Function

@@ -524,7 +524,7 @@ Partial Public Class fenleraservice
                 Return "No Result"
             End If
         Catch ex As Exception
-
+            Return "No Result"
         End Try
 
     End Function

@@ -30,7 +30,7 @@ Partial Public Class fenleraservice
                 result = "No Result"
             End If
         Catch ex As Exception
-
+            result = "No Result"
         End Try
         Return result
     End Function
@@ -47,7 +47,7 @@ Partial Public Class fenleraservice
                 result = "No Result"
             End If
         Catch ex As Exception
-
+            result = "No Result"
         End Try
         Return result
     End Function

@@ -169,9 +169,12 @@ Partial Public Class fenleraservice
             cmd.CommandText = "SharingDesk"
             con.Open()
             Dim dr As SqlClient.SqlDataReader
-            dr = cmd.ExecuteReader
-            dt.Load(dr)
-            con.Close()
+            Try
+                dr = cmd.ExecuteReader
+                dt.Load(dr)
+            Finally
+                con.Close()
+            End Try
             If dt.Rows.Count > 0 Then
 
                 For i = 0 To dt.Rows.Count - 1
@@ -361,9 +364,12 @@ group by fldSharhKala "
             cmd.CommandText = "zOnlineGetReportVisitor"
 
             con.Open()
-            dr = cmd.ExecuteReader
-            dtfill.Load(dr)
-            con.Close()
+            Try
+                dr = cmd.ExecuteReader
+                dtfill.Load(dr)
+            Finally
+                con.Close()
+            End Try
 
             Dim a As New CalvoNia.DatatableToJson
             If dtfill.Rows.Count > 0 Then
@@ -412,9 +418,12 @@ group by fldSharhKala "
             cmd.CommandText = "zOnlineShowSooratHesabNew"
 
             con.Open()
-            dr = cmd.ExecuteReader
-            dtfill.Load(dr)
-            con.Close()
+            Try
+                dr = cmd.ExecuteReader
+                dtfill.Load(dr)
+            Finally
+                con.Close()
+            End Try
             Dim SumBedGhabl As Long
             Dim SumBesGhabl As Long
             SumBedGhabl = Convert.ToString(cmd.Parameters("@SumBedGhabl").Value.ToString())
@@ -468,9 +477,12 @@ group by fldSharhKala "
             cmd.CommandText = "zOnlineShowSooratHesabNew2"
 
             con.Open()
-            dr = cmd.ExecuteReader
-            dtfill.Load(dr)
-            con.Close()
+            Try
+                dr = cmd.ExecuteReader
+                dtfill.Load(dr)
+            Finally
+                con.Close()
+            End Try
             Dim SumBedGhabl As Long
             Dim SumBesGhabl As Long
             SumBedGhabl = Convert.ToString(cmd.Parameters("@SumBedGhabl").Value.ToString())
@@ -518,9 +530,12 @@ group by fldSharhKala "
             cmd.CommandText = "zOnlineGetReportMoshtari"
 
             con.Open()
-            dr = cmd.ExecuteReader
-            dtfill.Load(dr)
-            con.Close()
+            Try
+                dr = cmd.ExecuteReader
+                dtfill.Load(dr)
+            Finally
+                con.Close()
+            End Try
 
             Dim a As New CalvoNia.DatatableToJson
             If dtfill.Rows.Count > 0 Then
@@ -564,9 +579,12 @@ group by fldSharhKala "
             cmd.CommandText = "zOnlineGetReportMoshtari2"
 
             con.Open()
-            dr = cmd.ExecuteReader
-            dtfill.Load(dr)
-            con.Close()
+            Try
+                dr = cmd.ExecuteReader
+                dtfill.Load(dr)
+            Finally
+                con.Close()
+            End Try
 
             Dim a As New CalvoNia.DatatableToJson
             If dtfill.Rows.Count > 0 Then

@@ -36,10 +36,13 @@ Partial Public Class fenleraservice
             cm.CommandTimeout = 240
             cm.CommandText = "zOnlineGetRizReportFactor2"
             cn.Open()
-            dr = cm.ExecuteReader()
             Dim dtt As New DataTable
-            dtt.Load(dr)
-            cn.Close()
+            Try
+                dr = cm.ExecuteReader()
+                dtt.Load(dr)
+            Finally
+                cn.Close()
+            End Try
             Dim converte As New DatatableToJson
             If dtt.Rows.Count > 0 Then
                 setOutput(converte.ConvertDataTableToJSON(dtt))
@@ -554,7 +557,9 @@ Partial Public Class fenleraservice
             cn.Close()
             Dim converte As New DatatableToJson
             If dt.Rows.Count > 0 Then
-                updateNotification(StrConnection)
+                For i As Integer = 0 To dt.Rows.Count - 1
+                    updateNotification(StrConnection, dt.Rows(i).Item("Id"))
+                Next
                 setOutput(converte.ConvertDataTableToJSON(dt))
             Else
                 setOutput("No Result")
@@ -620,7 +625,9 @@ Partial Public Class fenleraservice
             cn.Close()
             Dim converte As New DatatableToJson
             If dt.Rows.Count > 0 Then
-                updateNotification(StrConnection)
+                For i As Integer = 0 To dt.Rows.Count - 1
+                    updateNotification(StrConnection, dt.Rows(i).Item("Id"))
+                Next
                 setOutput(converte.ConvertDataTableToJSON(dt))
             Else
                 setOutput("No Result")

@@ -397,14 +397,14 @@ Partial Public Class fenleraservice
                 Dim cmdstring As String
                 Dim Json As Object = New JavaScriptSerializer().Deserialize(Of Object)(JsonDt)
                 Dim i = 0
-                Do
+                Do While i < CType(Json, ICollection).Count
                     cmdstring = "Insert Into TblAshkhasNew (FldCodeTafzili,FldSharheTafzili,FldVisitor,FldTell,FldAddress) Values " & _
                                 "(N'" & EscapeSqlText(Json(i)("FldCodeTafzili")) & "',N'" & EscapeSqlText(Json(i)("FldSharheTafzili")) & "',N'" & EscapeSqlText(Json(i)("FldVisitor")) & "',N'" & EscapeSqlText(Json(i)("FldTell")) & "',N'" & EscapeSqlText(Json(i)("FldAddress")) & "')"
                     o.gAp(cmdstring, connString)
                     i = i + 1
-                Loop While (i <= 1000)
+                Loop
             Catch ex As Exception
-
+                setOutput("No Result")
             End Try
             setOutput("Ok")
         Else
@@ -423,20 +423,15 @@ Partial Public Class fenleraservice
                 Dim cmdstring As String
                 Dim Json As Object = New JavaScriptSerializer().Deserialize(Of Object)(JsonDt)
                 Dim i = 0
-                Do
-                    MsgBox(Json(i)("fldCodeTafzili"))
-                    MsgBox(Json(i)("fldSharheTafzili"))
-                    MsgBox(Json(i)("fldVisitor"))
-                    MsgBox(Json(i)("FldTell"))
-                    MsgBox(Json(i)("FldAddress"))
+                Do While i < CType(Json, ICollection).Count
                     cmdstring = "Insert Into TblAshkhasNew (fldCodeTafzili,FldSharheTafzili,FldVisitor,FldTell,FldAddress) Values " & _
                                 "(N'" & EscapeSqlText(Json(i)("fldCodeTafzili")) & "',N'" & EscapeSqlText(Json(i)("fldSharheTafzili")) & "',N'" & EscapeSqlText(Json(i)("fldVisitor")) & "',N'" & EscapeSqlText(Json(i)("FldTell")) & "',N'" & EscapeSqlText(Json(i)("FldAddress")) & "')"
                     o.gAp(cmdstring, connString)
 
                     i = i + 1
-                Loop While (i <= 1000)
+                Loop
             Catch ex As Exception
-
+                setOutput("No Result")
             End Try
             setOutput("Ok")
         Else

@@ -146,14 +146,18 @@ Partial Public Class fenleraservice
             Con.Open()
 
 
-            Dim result As SqlDataReader = cmd.ExecuteReader()
+            Dim result As SqlDataReader
+            Try
+                result = cmd.ExecuteReader()
 
-            DtOutput = New DataTable()
+                DtOutput = New DataTable()
 
-            ' Load reads the whole reader into the table. The connection is closed only after
-            ' that, because closing it first would end the read.
-            DtOutput.Load(result)
-            Con.Close()
+                ' Load reads the whole reader into the table. The connection is closed only after
+                ' that, because closing it first would end the read.
+                DtOutput.Load(result)
+            Finally
+                Con.Close()
+            End Try
             Dim JsonObject As New DatatableToJson
             If DtOutput.Rows.Count > 0 Then
                 setOutput(JsonObject.ConvertDataTableToJSON(DtOutput))
@@ -282,12 +286,16 @@ Partial Public Class fenleraservice
             Con.Open()
 
 
-            Dim result As SqlDataReader = cmd.ExecuteReader()
+            Dim result As SqlDataReader
+            Try
+                result = cmd.ExecuteReader()
 
-            DtOutput = New DataTable()
+                DtOutput = New DataTable()
 
-            DtOutput.Load(result)
-            Con.Close()
+                DtOutput.Load(result)
+            Finally
+                Con.Close()
+            End Try
             Dim JsonObject As New DatatableToJson
             If DtOutput.Rows.Count > 0 Then
                 setOutput(JsonObject.ConvertDataTableToJSON(DtOutput))

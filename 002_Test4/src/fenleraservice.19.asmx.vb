@@ -82,10 +82,13 @@ Partial Public Class fenleraservice
             sqlcmd.CommandTimeout = 240
             sqlcmd.CommandText = "ShowListTourVisit"
             sqlcon.Open()
-            reader = sqlcmd.ExecuteReader()
-            dt3 = New DataTable
-            dt3.Load(reader)
-            sqlcon.Close()
+            Try
+                reader = sqlcmd.ExecuteReader()
+                dt3 = New DataTable
+                dt3.Load(reader)
+            Finally
+                sqlcon.Close()
+            End Try
             Dim Detail As New DatatableToJson
             If dt3.Rows.Count > 0 Then
 
@@ -392,10 +395,13 @@ Partial Public Class fenleraservice
             sqlcmd.CommandTimeout = 240
             sqlcmd.CommandText = NameStored
             sqlcon.Open()
-            reader = sqlcmd.ExecuteReader()
-            dt3 = New DataTable
-            dt3.Load(reader)
-            sqlcon.Close()
+            Try
+                reader = sqlcmd.ExecuteReader()
+                dt3 = New DataTable
+                dt3.Load(reader)
+            Finally
+                sqlcon.Close()
+            End Try
             Dim Detail As New DatatableToJson
             If dt3.Rows.Count > 0 Then
                 setOutput(Detail.ConvertDataTableToJSON(dt3))
@@ -507,7 +513,7 @@ Partial Public Class fenleraservice
                 Cls.gAp(StrSq, DbName)
 
             Catch ex As Exception
-
+                setOutput("No Result")
 
             End Try
             setOutput("Ok")
@@ -533,7 +539,7 @@ Partial Public Class fenleraservice
                 Cls.gAp(StrSq, DbName)
 
             Catch ex As Exception
-
+                setOutput("No Result")
 
             End Try
             setOutput("Ok")

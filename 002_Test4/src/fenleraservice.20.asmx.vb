@@ -79,48 +79,49 @@ Partial Public Class fenleraservice
 
                 Dim qr As String
                 Dim jsonbuy = New JavaScriptSerializer().Deserialize(Of Object)(JsonDt)
-                Dim LenghtDt = JsonDt.Count()
+                Dim LenghtDt = CType(jsonbuy, ICollection).Count
 
-                Dim i As Integer = 0
+                For i As Integer = 0 To LenghtDt - 1
 
-                Dim fldShomareCheck As String = jsonbuy(i)("fldShomareCheck")
-                Dim fldShomareHesab As String = jsonbuy(i)("fldShomareHesab")
-                Dim fldDateSarResid As String = jsonbuy(i)("fldDateSarResid")
-                Dim fldCodeBank As String
+                    Dim fldShomareCheck As String = jsonbuy(i)("fldShomareCheck")
+                    Dim fldShomareHesab As String = jsonbuy(i)("fldShomareHesab")
+                    Dim fldDateSarResid As String = jsonbuy(i)("fldDateSarResid")
+                    Dim fldCodeBank As String
 
-                If IsNumeric(jsonbuy(i)("fldCodeBank")) Then
-                    fldCodeBank = jsonbuy(i)("fldCodeBank")
-                Else
-                    fldCodeBank = 0
-                End If
+                    If IsNumeric(jsonbuy(i)("fldCodeBank")) Then
+                        fldCodeBank = jsonbuy(i)("fldCodeBank")
+                    Else
+                        fldCodeBank = 0
+                    End If
 
-                Dim fldShobe As String = jsonbuy(i)("fldShobe")
-                Dim fldMablaghDaryafti As String = jsonbuy(i)("fldMablaghDaryafti")
-                Dim fldCodeTafzili As String = jsonbuy(i)("fldCodeTafzili")
-                Dim fldShomareDaryaft As String = jsonbuy(i)("fldShomareDaryaft")
-                Dim fldSharhDaryaft As String = jsonbuy(i)("fldSharh")
+                    Dim fldShobe As String = jsonbuy(i)("fldShobe")
+                    Dim fldMablaghDaryafti As String = jsonbuy(i)("fldMablaghDaryafti")
+                    Dim fldCodeTafzili As String = jsonbuy(i)("fldCodeTafzili")
+                    Dim fldShomareDaryaft As String = jsonbuy(i)("fldShomareDaryaft")
+                    Dim fldSharhDaryaft As String = jsonbuy(i)("fldSharh")
 
-                qr = "INSERT INTO tblTempCheckDaryafti(fldShomareCheck,fldShomareHesab,fldDateSarResid,fldCodeBank,fldShobe,fldMablagh,fldCodesahebecheck,fldShomareDaryafti,fldSharhDaryaft)
-    VALUES (@fldShomareCheck,@fldShomareHesab,@fldDateSarResid
-        ,@fldCodeBank,@fldShobe,@fldMablagh
-        ,@fldCodeTafzili,@fldShomareDaryaft,@fldSharhDaryaft)"
+                    qr = "INSERT INTO tblTempCheckDaryafti(fldShomareCheck,fldShomareHesab,fldDateSarResid,fldCodeBank,fldShobe,fldMablagh,fldCodesahebecheck,fldShomareDaryafti,fldSharhDaryaft)
+        VALUES (@fldShomareCheck,@fldShomareHesab,@fldDateSarResid
+            ,@fldCodeBank,@fldShobe,@fldMablagh
+            ,@fldCodeTafzili,@fldShomareDaryaft,@fldSharhDaryaft)"
 
-                Using conn As New SqlConnection(ConnectionString), cmd As New SqlCommand(qr, conn)
-                    cmd.Parameters.AddWithValue("@fldShomareCheck", If(fldShomareCheck, ""))
-                    cmd.Parameters.AddWithValue("@fldShomareHesab", If(fldShomareHesab, ""))
-                    cmd.Parameters.AddWithValue("@fldDateSarResid", If(fldDateSarResid, ""))
-                    cmd.Parameters.AddWithValue("@fldCodeBank", If(fldCodeBank, ""))
-                    cmd.Parameters.AddWithValue("@fldShobe", If(fldShobe, ""))
-                    cmd.Parameters.AddWithValue("@fldMablagh", If(fldMablaghDaryafti, ""))
-                    cmd.Parameters.AddWithValue("@fldCodeTafzili", If(fldCodeTafzili, ""))
-                    cmd.Parameters.AddWithValue("@fldShomareDaryaft", If(fldShomareDaryaft, ""))
-                    cmd.Parameters.AddWithValue("@fldSharhDaryaft", If(fldSharhDaryaft, ""))
-                    conn.Open()
-                    cmd.ExecuteNonQuery()
-                End Using
+                    Using conn As New SqlConnection(ConnectionString), cmd As New SqlCommand(qr, conn)
+                        cmd.Parameters.AddWithValue("@fldShomareCheck", If(fldShomareCheck, ""))
+                        cmd.Parameters.AddWithValue("@fldShomareHesab", If(fldShomareHesab, ""))
+                        cmd.Parameters.AddWithValue("@fldDateSarResid", If(fldDateSarResid, ""))
+                        cmd.Parameters.AddWithValue("@fldCodeBank", If(fldCodeBank, ""))
+                        cmd.Parameters.AddWithValue("@fldShobe", If(fldShobe, ""))
+                        cmd.Parameters.AddWithValue("@fldMablagh", If(fldMablaghDaryafti, ""))
+                        cmd.Parameters.AddWithValue("@fldCodeTafzili", If(fldCodeTafzili, ""))
+                        cmd.Parameters.AddWithValue("@fldShomareDaryaft", If(fldShomareDaryaft, ""))
+                        cmd.Parameters.AddWithValue("@fldSharhDaryaft", If(fldSharhDaryaft, ""))
+                        conn.Open()
+                        cmd.ExecuteNonQuery()
+                    End Using
+                Next
 
             Catch ex As Exception
-
+                setOutput("No Result")
             End Try
 
             setOutput("Ok")

@@ -151,9 +151,9 @@ VALUES (@Customer, @Narmafzar, @Narmafzar, @Date, N'آنلاین', @ActiveCode, 
     Public Function getSmsBankFromServer(ByVal CodeMoshtari As String) As String
         Dim xx As classAlmas = New classAlmas()
         xx.gAp("update tblRizeSmsBank set fldMatn=Replace(fldMatn,'""','')  Where fldCodeMoshtari='" & Replace(CodeMoshtari, "'", "''") & "' and fldVaziat='no'")
-        Dim dt As DataTable = xx.GDtTB("SELECT    fldCodeMoshtari, fldCodeBankAndroid, fldCodeBankWindows, fldMatn, fldVaziat, fldDatetime,fldSharh
-                            From tblRizeSmsBank Where fldCodeMoshtari ='" & Replace(CodeMoshtari, "'", "''") & "' and fldVaziat='no'")
-        xx.gAp("update tblRizeSmsBank set fldVaziat='send' Where fldCodeMoshtari='" & Replace(CodeMoshtari, "'", "''") & "' and fldVaziat='no'")
+        Dim dt As DataTable = xx.GDtTB("BEGIN TRAN; SELECT    fldCodeMoshtari, fldCodeBankAndroid, fldCodeBankWindows, fldMatn, fldVaziat, fldDatetime,fldSharh
+                            From tblRizeSmsBank WITH (UPDLOCK, HOLDLOCK) Where fldCodeMoshtari ='" & Replace(CodeMoshtari, "'", "''") & "' and fldVaziat='no';
+                            update tblRizeSmsBank set fldVaziat='send' Where fldCodeMoshtari='" & Replace(CodeMoshtari, "'", "''") & "' and fldVaziat='no'; COMMIT;")
         Dim dj As DatatableToJson = New DatatableToJson()
         If dt.Rows.Count > 0 Then
             Return dj.ConvertDataTableToJSON(dt)
@@ -167,9 +167,9 @@ VALUES (@Customer, @Narmafzar, @Narmafzar, @Date, N'آنلاین', @ActiveCode, 
     Public Function getSmsBankFromServerEncript(ByVal CodeMoshtari As String) As String
         Dim xx As classAlmas = New classAlmas()
         xx.gAp("update tblRizeSmsBank set fldMatn=Replace(fldMatn,'""','')  Where fldCodeMoshtari='" & Replace(CodeMoshtari, "'", "''") & "' and fldVaziat='no'")
-        Dim dt As DataTable = xx.GDtTB("SELECT    fldCodeMoshtari, fldCodeBankAndroid, fldCodeBankWindows, fldMatn, fldVaziat, fldDatetime,fldSharh
-                            FROM         tblRizeSmsBank Where fldCodeMoshtari='" & Replace(CodeMoshtari, "'", "''") & "' and fldVaziat='no'")
-        xx.gAp("update tblRizeSmsBank set fldVaziat='send' Where fldCodeMoshtari='" & Replace(CodeMoshtari, "'", "''") & "' and fldVaziat='no'")
+        Dim dt As DataTable = xx.GDtTB("BEGIN TRAN; SELECT    fldCodeMoshtari, fldCodeBankAndroid, fldCodeBankWindows, fldMatn, fldVaziat, fldDatetime,fldSharh
+                            FROM         tblRizeSmsBank WITH (UPDLOCK, HOLDLOCK) Where fldCodeMoshtari='" & Replace(CodeMoshtari, "'", "''") & "' and fldVaziat='no';
+                            update tblRizeSmsBank set fldVaziat='send' Where fldCodeMoshtari='" & Replace(CodeMoshtari, "'", "''") & "' and fldVaziat='no'; COMMIT;")
         Dim dj As DatatableToJson = New DatatableToJson()
         If dt.Rows.Count > 0 Then
             Dim js As String = dj.ConvertDataTableToJSON(dt)
@@ -184,9 +184,9 @@ VALUES (@Customer, @Narmafzar, @Narmafzar, @Date, N'آنلاین', @ActiveCode, 
     Public Function getSmsBankFromServerEncriptForDivar(ByVal CodeMoshtari As String) As String
         Dim xx As classAlmas = New classAlmas()
         xx.gAp("update tblRizeSmsBank set fldMatn=Replace(fldMatn,'""','')  Where fldCodeMoshtari='" & Replace(CodeMoshtari, "'", "''") & "' and fldVaziat='no' and fldCodeBankAndroid=30")
-        Dim dt As DataTable = xx.GDtTB("SELECT    fldCodeMoshtari, fldCodeBankAndroid, fldCodeBankWindows, fldMatn, fldVaziat, fldDatetime
-                            FROM         tblRizeSmsBank Where fldCodeMoshtari='" & Replace(CodeMoshtari, "'", "''") & "' and fldVaziat='no' and fldCodeBankAndroid=30")
-        xx.gAp("update tblRizeSmsBank set fldVaziat='send' Where fldCodeMoshtari='" & Replace(CodeMoshtari, "'", "''") & "' and fldVaziat='no' and fldCodeBankAndroid=30")
+        Dim dt As DataTable = xx.GDtTB("BEGIN TRAN; SELECT    fldCodeMoshtari, fldCodeBankAndroid, fldCodeBankWindows, fldMatn, fldVaziat, fldDatetime
+                            FROM         tblRizeSmsBank WITH (UPDLOCK, HOLDLOCK) Where fldCodeMoshtari='" & Replace(CodeMoshtari, "'", "''") & "' and fldVaziat='no' and fldCodeBankAndroid=30;
+                            update tblRizeSmsBank set fldVaziat='send' Where fldCodeMoshtari='" & Replace(CodeMoshtari, "'", "''") & "' and fldVaziat='no' and fldCodeBankAndroid=30; COMMIT;")
         Dim dj As DatatableToJson = New DatatableToJson()
         If dt.Rows.Count > 0 Then
             Dim js As String = dj.ConvertDataTableToJSON(dt)
@@ -311,11 +311,15 @@ VALUES (@Customer, @Narmafzar, @Narmafzar, @Date, N'آنلاین', @ActiveCode, 
             cmd.CommandText = "GetWebinarInfo"
             db.Open()
 
-            Dim sdr As SqlDataReader = cmd.ExecuteReader
-
+            Dim sdr As SqlDataReader
             Dim ds As DataTable = New DataTable()
-            ds.Load(sdr)
-            db.Close()
+            Try
+                sdr = cmd.ExecuteReader
+
+                ds.Load(sdr)
+            Finally
+                db.Close()
+            End Try
 
             Dim dj As DatatableToJson = New DatatableToJson()
             If ds.Rows.Count > 0 Then
@@ -351,11 +355,15 @@ VALUES (@Customer, @Narmafzar, @Narmafzar, @Date, N'آنلاین', @ActiveCode, 
             cmd.CommandText = "GetWebinarInfo"
             db.Open()
 
-            Dim sdr As SqlDataReader = cmd.ExecuteReader
-
+            Dim sdr As SqlDataReader
             Dim ds As DataTable = New DataTable()
-            ds.Load(sdr)
-            db.Close()
+            Try
+                sdr = cmd.ExecuteReader
+
+                ds.Load(sdr)
+            Finally
+                db.Close()
+            End Try
 
             Dim dj As DatatableToJson = New DatatableToJson()
             If ds.Rows.Count > 0 Then
@@ -494,7 +502,6 @@ VALUES (@Customer, @Narmafzar, @Narmafzar, @Date, N'آنلاین', @ActiveCode, 
             db.Open()
             cmd.ExecuteNonQuery()
             Dim IDOutPut As Long = Convert.ToString(cmd.Parameters("@IDOutPut").Value)
-            db.Close()
             If IDOutPut <> 0 Then
                 Return IDOutPut
             Else
@@ -502,6 +509,8 @@ VALUES (@Customer, @Narmafzar, @Narmafzar, @Date, N'آنلاین', @ActiveCode, 
             End If
         Catch ex As Exception
 
+        Finally
+            db.Close()
         End Try
 
     End Function
@@ -529,7 +538,6 @@ VALUES (@Customer, @Narmafzar, @Narmafzar, @Date, N'آنلاین', @ActiveCode, 
             db.Open()
             cmd.ExecuteNonQuery()
             Dim IDOutPut As Long = Convert.ToString(cmd.Parameters("@IDOutPut").Value)
-            db.Close()
             If IDOutPut <> 0 Then
                 Return IDOutPut
             Else
@@ -537,6 +545,8 @@ VALUES (@Customer, @Narmafzar, @Narmafzar, @Date, N'آنلاین', @ActiveCode, 
             End If
         Catch ex As Exception
 
+        Finally
+            db.Close()
         End Try
 
     End Function

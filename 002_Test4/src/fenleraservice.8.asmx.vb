@@ -448,9 +448,15 @@ ORDER BY Id DESC;", conn)
                 Return result
             End If
 
-            ' The count is checked before hashing: values 0 to 4 allow a comparison, so a code
-            ' gets five tries. After that, a new code must be requested.
-            If attemptCount >= 5 Then
+            ' The attempt is counted before hashing, by one statement that also checks the count:
+            ' values 0 to 4 allow a comparison, so a code gets five tries, also when several verify
+            ' calls run at once. After that, a new code must be requested.
+            Dim attemptCounted As Boolean
+            Using incrementAttempt As New SqlCommand("UPDATE dbo.TicketOtpRequest SET AttemptCount=AttemptCount+1 WHERE Id=@id AND AttemptCount<5;", conn)
+                incrementAttempt.Parameters.Add("@id", SqlDbType.BigInt).Value = otpId
+                attemptCounted = incrementAttempt.ExecuteNonQuery() = 1
+            End Using
+            If attemptCount >= 5 OrElse Not attemptCounted Then
                 result.Message = "تعداد دفعات تلاش بیش از حد مجاز است. لطفاً کد جدید درخواست کنید."
                 Return result
             End If
@@ -458,12 +464,6 @@ ORDER BY Id DESC;", conn)
             ' The submitted code is trimmed before hashing, and the hash is compared ordinally.
             Dim providedHash As String = ComputeHash(Code.Trim(), storedSalt)
             If Not String.Equals(providedHash, storedHash, StringComparison.Ordinal) Then
-                ' Only a wrong code increments the counter. A correct one is marked used below
-                ' instead.
-                Using incrementAttempt As New SqlCommand("UPDATE dbo.TicketOtpRequest SET AttemptCount=AttemptCount+1 WHERE Id=@id;", conn)
-                    incrementAttempt.Parameters.Add("@id", SqlDbType.BigInt).Value = otpId
-                    incrementAttempt.ExecuteNonQuery()
-                End Using
                 result.Message = "کد تایید نامعتبر یا منقضی شده است."
                 Return result
             End If

@@ -115,9 +115,14 @@ SELECT CAST(SCOPE_IDENTITY() AS bigint);", con)
             End If
 
             Dim msgId As Long
-            Using cmdMsg As New SqlCommand("
+            ' CreatedAt is added by a batch of its own: SQL Server compiles a whole batch before it
+            ' runs it, so the batch that adds the column cannot also insert into it.
+            Using cmdCol As New SqlCommand("
 IF COL_LENGTH(N'cyvirioo_almasaccounting.tblRizeTicket', N'CreatedAt') IS NULL
-    ALTER TABLE cyvirioo_almasaccounting.tblRizeTicket ADD CreatedAt DATETIME2 NULL;
+    ALTER TABLE cyvirioo_almasaccounting.tblRizeTicket ADD CreatedAt DATETIME2 NULL;", con)
+                cmdCol.ExecuteNonQuery()
+            End Using
+            Using cmdMsg As New SqlCommand("
 INSERT INTO cyvirioo_almasaccounting.tblRizeTicket(fldTicketID, fldCodeMoshtari, fldMatn, fldPath, fldDate, fldVaziat, fldType, fldKarbar, CreatedAt)
 VALUES(@ticketId,@code,@body,@path,@date,N'new',N'client',@code,GETDATE());
 SELECT CAST(SCOPE_IDENTITY() AS bigint);", con)
@@ -251,9 +256,14 @@ ORDER BY id;", con)
                 End If
             End If
             Dim msgId As Long
-            Using cmd As New SqlCommand("
+            ' CreatedAt is added by a batch of its own: SQL Server compiles a whole batch before it
+            ' runs it, so the batch that adds the column cannot also insert into it.
+            Using cmdCol As New SqlCommand("
 IF COL_LENGTH(N'cyvirioo_almasaccounting.tblRizeTicket', N'CreatedAt') IS NULL
-    ALTER TABLE cyvirioo_almasaccounting.tblRizeTicket ADD CreatedAt DATETIME2 NULL;
+    ALTER TABLE cyvirioo_almasaccounting.tblRizeTicket ADD CreatedAt DATETIME2 NULL;", con)
+                cmdCol.ExecuteNonQuery()
+            End Using
+            Using cmd As New SqlCommand("
 INSERT INTO cyvirioo_almasaccounting.tblRizeTicket(fldTicketID, fldCodeMoshtari, fldMatn, fldPath, fldDate, fldVaziat, fldType, fldKarbar, CreatedAt)
 VALUES(@ticketId,@code,@body,@path,@date,N'new',N'client',@code,GETDATE());
 SELECT CAST(SCOPE_IDENTITY() AS bigint);", con)
@@ -336,7 +346,7 @@ SELECT CAST(SCOPE_IDENTITY() AS bigint);", con)
         ' The size check runs on the decoded bytes, and an empty file is rejected too. The base64
         ' text is about 4/3 larger: a 31,457,280-byte file arrives as 41,943,040 characters.
         If fileBytes.Length = 0 OrElse fileBytes.Length > TicketAttachmentMaxSizeBytes Then
-            result.Message = "حجم فایل بیش از ۳۰ مگابایت مجاز است."
+            result.Message = "حجم فایل بیش از ۳۰ مگابایت مجاز نیست."
             Return result
         End If
 

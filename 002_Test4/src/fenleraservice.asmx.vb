@@ -89,13 +89,18 @@ WHERE a.OwnerUser<>r.ToUser;", conn)
 	Private Sub AutoCloseUnansweredTickets()
 		Using conn As New SqlClient.SqlConnection(TicketConnectionString())
 			conn.Open()
+			' CreatedAt is added by a batch of its own: SQL Server compiles a whole batch before it
+			' runs it, so a batch that adds the column cannot also use it.
+			Using a As New SqlClient.SqlCommand("
+IF OBJECT_ID(N'cyvirioo_almasaccounting.tblRizeTicket', N'U') IS NOT NULL
+   AND COL_LENGTH(N'cyvirioo_almasaccounting.tblRizeTicket', N'CreatedAt') IS NULL
+        ALTER TABLE cyvirioo_almasaccounting.tblRizeTicket ADD CreatedAt DATETIME2 NULL;", conn)
+				a.ExecuteNonQuery()
+			End Using
 			Using c As New SqlClient.SqlCommand("
 IF OBJECT_ID(N'cyvirioo_almasaccounting.tblMainTicket', N'U') IS NOT NULL
    AND OBJECT_ID(N'cyvirioo_almasaccounting.tblRizeTicket', N'U') IS NOT NULL
 BEGIN
-    IF COL_LENGTH(N'cyvirioo_almasaccounting.tblRizeTicket', N'CreatedAt') IS NULL
-        ALTER TABLE cyvirioo_almasaccounting.tblRizeTicket ADD CreatedAt DATETIME2 NULL;
-
     UPDATE cyvirioo_almasaccounting.tblRizeTicket
     SET CreatedAt=GETDATE()
     WHERE CreatedAt IS NULL;

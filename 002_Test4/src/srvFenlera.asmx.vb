@@ -31,7 +31,7 @@ Partial Public Class fenleraservice
                 dataAf = objscript.Deserialize(Of Object)(JsonDt)
                 Dim kk1 As Integer = 0
                 Dim strQuery As String
-                Do While kk1 <= 1000
+                Do While kk1 < CType(dataAf, ICollection).Count
                     strQuery = "Insert Into tblShopUser " &
                                          "(FldCodeTafzili," &
                                          "FldSharheTafzili," &
@@ -48,6 +48,7 @@ Partial Public Class fenleraservice
                     kk1 += 1
                 Loop
             Catch ex As Exception
+                setOutput("No Result")
             End Try
             setOutput("Ok")
         Else
@@ -436,7 +437,7 @@ Partial Public Class fenleraservice
                 Return "No Result"
             End If
         Catch ex As Exception
-
+            Return "No Result"
         End Try
     End Function
 
@@ -477,7 +478,7 @@ Partial Public Class fenleraservice
                 dataAf = objscript.Deserialize(Of Object)(JsonDt)
                 Dim kk1 As Integer = 0
                 Dim strQuery As String
-                Do While kk1 <= 1000
+                Do While kk1 < CType(dataAf, ICollection).Count
                     Dim fldShomareDaryaft As Integer = CInt(dataAf(kk1)("fldShomareDaryaft"))
                     Dim fldMablaghDaryafti As String = Replace(CStr(dataAf(kk1)("fldMablaghDaryafti")), "'", "''")
                     Dim FldMablaghTakhfif As String = Replace(CStr(dataAf(kk1)("FldMablaghTakhfif")), "'", "''")
@@ -511,6 +512,7 @@ Partial Public Class fenleraservice
                     kk1 += 1
                 Loop
             Catch ex As Exception
+                setOutput("No Result")
             End Try
             setOutput("Ok")
         Else

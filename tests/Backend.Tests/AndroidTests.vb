@@ -131,6 +131,7 @@ Public Class AndroidTests
         Assert.Equal("[{""fldName"":""Check""}]", CallMethod("GetAndroid", "Query", "SELECT fldName FROM tblTasvie", "Imei", "tcimei20"))
         Assert.Equal("No Result", CallMethod("GetAndroid", "Query", "SELECT fldName FROM tblTasvie WHERE fldCode = 2", "Imei", "tcimei20"))
         Assert.Equal("No Result", CallMethod("UpdateQuery", "Query", "UPDATE tblTasvie SET fldName = N'x'", "Imei", "tc-none"))
+        Assert.Equal("No Result", CallMethod("UpdateQuery", "Query", "UPDATE tblNoSuchTable SET fldName = N'x'", "Imei", "tcimei20"))
     End Sub
 
     <Fact>
@@ -159,6 +160,10 @@ Public Class AndroidTests
         Assert.Contains("Main box", CallMethod("GetStored", "NameStored", "ShowListSandoogh", "Imei", "tcimei21-a"))
         Assert.Equal("No Result", CallMethod("GetStored", "NameStored", "NoSuchList", "Imei", "tcimei21-a"))
         Assert.Equal("No Result", CallMethod("GetStored", "NameStored", "ListKala", "Imei", "tc-none"))
+        ' ListKala2 answers the first cell of the stock list; an empty stock list is No Result.
+        Assert.Equal("k1", CallMethod("GetStored", "NameStored", "ListKala2", "Imei", "tcimei21-a"))
+        Device("tcimei21-d", "tc21d", "cust_tc21d")
+        Assert.Equal("No Result", CallMethod("GetStored", "NameStored", "ListKala2", "Imei", "tcimei21-d"))
 
         Dim gr = {"North", "South"}, gk = {"Drinks", "Food"}
         Assert.Equal("North,South", Names(CallMethod("GetListGroupAshkhas", "Imei", "tcimei21-a", "CodeVisitor", "5"), gr))

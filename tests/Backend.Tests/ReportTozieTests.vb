@@ -80,10 +80,13 @@ Public Class ReportTozieTests
         Assert.Equal("No Result", CallMethod("GetNotification", "Imei", "te-imei-not", "CodeVisitor", "7"))
         Assert.Equal("1", CStr(Sql("te_not", "SELECT fldVaziat FROM tblSendNotification WHERE fldCodeVasete = 0").Rows(0)(0)))
         Assert.Equal(2, Rows(CallMethod("GetAllNotification", "Imei", "te-imei-not", "CodeVisitor", "7")).Length)
+        Dim to8 = Function() CStr(Sql("te_not", "SELECT fldVaziat FROM tblSendNotification WHERE fldCodeVasete = 8").Rows(0)(0))
+        Assert.Equal("0", to8())
 
         Sql("te_not", "INSERT INTO tblSendNotification(fldCodeVasete, fldImei, fldTitle, fldMatn, fldVaziat) VALUES (0, 'te-imei-not', N'device', N'd', 0)")
         Assert.Equal("device", Rows(CallMethod("GetNotification3", "Imei", "te-imei-not"))(0)("fldTitle"))
         Assert.Equal("No Result", CallMethod("GetNotification3", "Imei", "te-imei-not"))
+        Assert.Equal("0", to8())
     End Sub
 
     <Fact>
@@ -123,6 +126,7 @@ Public Class ReportTozieTests
         Dim d = Rows(CallMethod("GetDaryaft", "Imei", "te-imei-toz", "type", "Daryaft")).Single()
         Assert.Equal({"900", "0"}, {d("fldMablaghDaryafti"), d("fldCodeBank")})
         Assert.Equal("No Result", CallMethod("SaveDaryaft1", "JsonDt", receipt, "Imei", "te-no-such"))
+        Assert.Equal("No Result", CallMethod("SaveDaryaft1", "JsonDt", "[{}]", "Imei", "te-driver-token-1"))
     End Sub
 
     <Fact>

@@ -223,7 +223,7 @@ Public Class TicketTests
         Assert.Equal("عنوان و متن تیکت الزامی است.", Create(tok, "Subject", " ")("Message"))
         Assert.Equal("متن پاسخ الزامی است.", Reply(tok, other, "")("Message"))
         Assert.Equal("نوع فایل انتخاب‌شده مجاز نیست.", Upload(tok, "setup.exe", New Byte() {1})("Message"))
-        Assert.Equal("حجم فایل بیش از ۳۰ مگابایت مجاز است.", Upload(tok, "big.pdf", New Byte(30 * 1024 * 1024) {})("Message"))
+        Assert.Equal("حجم فایل بیش از ۳۰ مگابایت مجاز نیست.", Upload(tok, "big.pdf", New Byte(30 * 1024 * 1024) {})("Message"))
     End Sub
 
     <Fact>

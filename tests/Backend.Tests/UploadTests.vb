@@ -70,6 +70,25 @@ Public Class UploadTests
     End Sub
 
     <Fact>
+    Public Sub RowWritersSaveEveryRowAndReportAFailedOne()
+        AndroidTests.Device("tcimei35", "tc35", "cust_tc35")
+        Dim c = Function(code As String) "{""fldCodeTafzili"":""" & code & """,""fldSharheTafzili"":""Shop"",""fldVisitor"":""5"",""FldTell"":""021"",""FldAddress"":""Tehran""}"
+        Assert.Equal("Ok", CallMethod("SaveAshkhasNew2", "JsonDt", "[" & c("m1") & "," & c("m2") & "]", "Imei", "tcimei35"))
+        Assert.Equal("m1,m2", String.Join(",", Sql("cust_tc35", "SELECT FldCodeTafzili FROM TblAshkhasNew ORDER BY ID").Rows.Cast(Of DataRow).Select(Function(r) r(0))))
+        Dim check = Function(no As String) "{""fldShomareCheck"":""" & no & """,""fldShomareHesab"":""12-3"",""fldDateSarResid"":""14030601"",""fldCodeBank"":""4"",""fldShobe"":""Vanak""," &
+                                           """fldMablaghDaryafti"":""200000"",""fldCodeTafzili"":""c1"",""fldShomareDaryaft"":""71"",""fldSharh"":""x""}"
+        Assert.Equal("Ok", CallMethod("SaveCheckDaryafti", "JsonDt", "[" & check("880") & "," & check("881") & "]", "Imei", "tcimei35"))
+        Assert.Equal("880,881", String.Join(",", Sql("cust_tc35", "SELECT fldShomareCheck FROM tblTempCheckDaryafti ORDER BY ID").Rows.Cast(Of DataRow).Select(Function(r) r(0))))
+        ' A row without the fields that the writer reads is not saved, and the answer says so.
+        For Each m In {"SaveFaktor", "SaveFaktor2"}
+            Assert.Equal("No Result", CallMethod(m, "JsonDt", "[{}]", "Visitor", "5", "Imei", "tcimei35"))
+        Next
+        For Each m In {"SaveAshkhasNew", "SaveAshkhasNew2", "SaveAshkhasNew3", "SaveAshkhasNew4", "SaveGps", "SaveCheckDaryafti"}
+            Assert.Equal("No Result", CallMethod(m, "JsonDt", "[{}]", "Imei", "tcimei35"))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ToursAreSavedAndListed()
         AndroidTests.Device("tcimei33", "tc33", "cust_tc33")
         Sql("cust_tc33", "INSERT INTO tblTafzili(fldCodeTafzili, fldSharheTafzili, fldCodeGroup) VALUES('c1', N'Arash', '3'), ('c2', N'Bahram', '4')")
