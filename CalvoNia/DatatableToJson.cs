@@ -21,11 +21,11 @@ namespace CalvoNia
                         {
                             // Every value is written as a JSON string via ToString(), so numbers
                             // and booleans are quoted and DBNull gives "".
-                            json.Append("\"" + Escape(table.Columns[j].ColumnName.ToString()) + "\":\"" + Escape(table.Rows[i][j].ToString()) + "\",");
+                            json.Append("\"" + Escape(table.Columns[j].ColumnName) + "\":\"" + Escape(table.Rows[i][j].ToString()) + "\",");
                         }
                         else if (j == table.Columns.Count - 1)
                         {
-                            json.Append("\"" + Escape(table.Columns[j].ColumnName.ToString()) + "\":\"" + Escape(table.Rows[i][j].ToString()) + "\"");
+                            json.Append("\"" + Escape(table.Columns[j].ColumnName) + "\":\"" + Escape(table.Rows[i][j].ToString()) + "\"");
                         }
                     }
                     // Commas separate rows but none follows the last one, keeping the array valid
