@@ -1,6 +1,7 @@
-' Stand-in for the SMS provider: the SendSoap operations (http://tempuri.org/) that the 003 and
-' 004 proxies call. A wrong username or password gets -1 ("-1", {-1} or no messages) instead of
-' an id; an id not in the store has status 0; ids in a String are separated by commas.
+' Stand-in for the SMS provider: the SendSoap operations (http://tempuri.org/) that the
+' Test4.SendSmsServer and Test4.SendSmsService proxies call. A wrong username or password gets -1
+' ("-1", {-1} or no messages) instead of an id; an id not in the store has status 0; ids in a
+' String are separated by commas.
 <WebService([Namespace]:="http://tempuri.org/"), WebServiceBinding(Name:="SendSoap", [Namespace]:="http://tempuri.org/")>
 Public Class Send
     Inherits WebService

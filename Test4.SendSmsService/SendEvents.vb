@@ -1,6 +1,6 @@
 ' Completion delegates of the Send proxy, and the two event args whose slot order differs from
-' 003's (ASMX puts Result first). The other seventeen event args, BaseBL and MessagesBL come
-' from 003 (Test4.SendSmsServer, imported by the project).
+' Test4.SendSmsServer's (ASMX puts Result first). The other seventeen event args, BaseBL and
+' MessagesBL come from Test4.SendSmsServer, which the project imports.
 
 '''<remarks/>
 <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9032.0")>  _
