@@ -10,7 +10,7 @@ dotnet build Backend.sln -nologo -v q
 if [ -f stubs/sqlserver/start.sh ]; then bash stubs/sqlserver/start.sh; fi
 if [ -f stubs/ftp/start.sh ]; then bash stubs/ftp/start.sh; fi
 if [ -f "$run/env.sh" ]; then . "$run/env.sh"; fi
-apps="/:$root/002_Test4/src"
+apps="/:$root/Test4"
 if [ -d stubs/sms/bin ]; then apps="$apps,/sms:$root/stubs/sms"; fi
 export MONO_IOMAP=all
 setsid fastcgi-mono-server4 /applications="$apps" /socket=tcp:127.0.0.1:9001 >"$run/fastcgi.log" 2>&1 &
@@ -27,7 +27,7 @@ http {
   client_max_body_size 64m;
   server {
     listen 127.0.0.1:8080;
-    root $root/002_Test4/src;
+    root $root/Test4;
     location / {
       include /etc/nginx/fastcgi_params;
       fastcgi_param PATH_INFO "";

@@ -66,7 +66,7 @@ static class Store
         return Directory.GetFiles(dir, "*.sql").FirstOrDefault(p => Path.GetFileNameWithoutExtension(p).Equals(name, StringComparison.OrdinalIgnoreCase));
     }
     static string SchemaFile(string cat) =>
-        Find(Path.Combine(Root, "002_Test4", "src", "App_Data"), cat)
+        Find(Path.Combine(Root, "Test4", "App_Data"), cat)
         ?? Find(Path.Combine(Root, "stubs", "sqlserver", "catalogs"), cat)
         ?? Find(Path.Combine(Root, "stubs", "sqlserver", "catalogs"), "_accounting");
 
@@ -87,7 +87,7 @@ static class Procs
 
     static IEnumerable<string> Dirs(string cat)
     {
-        foreach (var b in new[] { Path.Combine(Store.Root, "002_Test4", "src", "App_Data", "procedures"), Path.Combine(Store.Root, "stubs", "sqlserver", "procedures") })
+        foreach (var b in new[] { Path.Combine(Store.Root, "Test4", "App_Data", "procedures"), Path.Combine(Store.Root, "stubs", "sqlserver", "procedures") })
         { yield return Path.Combine(b, cat); yield return b; }
         foreach (var d in Store.ExtraProcDirs) yield return d;
     }

@@ -232,8 +232,8 @@ Public Class TicketTests
         Dim tok = Login("09137100007", "10.9.7.1"), id = CLng(Create(tok, "Noise", "Listen")("TicketId"))
         ' Test data: a file of an earlier version under TicketAttachmentStoragePath, and its row.
         Dim dir = New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not IO.Directory.Exists(IO.Path.Combine(dir.FullName, "002_Test4")) : dir = dir.Parent : End While
-        Dim store = IO.Path.Combine(dir.FullName, "002_Test4", "src", "App_Data", "TicketAttachments"), ogg = New Byte() {&H4F, &H67, &H67, &H53, 0, 2}
+        While Not IO.Directory.Exists(IO.Path.Combine(dir.FullName, "Test4")) : dir = dir.Parent : End While
+        Dim store = IO.Path.Combine(dir.FullName, "Test4", "App_Data", "TicketAttachments"), ogg = New Byte() {&H4F, &H67, &H67, &H53, 0, 2}
         IO.Directory.CreateDirectory(store)
         IO.File.WriteAllBytes(IO.Path.Combine(store, "tk-loc-1"), ogg)
         Sql(Ca, "INSERT INTO TicketAttachment(StoredFileName,OriginalFileName,ContentType,SizeBytes,CodeMoshtari) VALUES('tk-loc-1','voice',NULL,6,'tk-loc')")
