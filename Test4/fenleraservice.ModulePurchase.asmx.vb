@@ -55,7 +55,7 @@ INNER JOIN dbo.tblKharidOnlineModules m ON m.fldModuleCode = lm.fldModuleCode
 WHERE lm.fldLevel = @Level
 ORDER BY lm.fldSort, m.fldModuleName;",
             connection)
-            cmd.Parameters.Add("@Level", SqlDbType.NVarChar, TicketSessionValidityDays).Value = level
+            cmd.Parameters.Add("@Level", SqlDbType.NVarChar, 30).Value = level
             Using rd As SqlDataReader = cmd.ExecuteReader()
                 While rd.Read()
                     result.Add(New Tuple(Of String, String, String)(
@@ -202,7 +202,7 @@ ORDER BY lm.fldSort, m.fldModuleName;",
             Using cmd As New SqlCommand(
                 "SELECT fldModuleCode FROM dbo.tblKharidOnlineLevelModules WHERE fldLevel=@Level;",
                 connection)
-                cmd.Parameters.Add("@Level", SqlDbType.NVarChar, TicketSessionValidityDays).Value = customerLevel
+                cmd.Parameters.Add("@Level", SqlDbType.NVarChar, 30).Value = customerLevel
                 Using rd As SqlDataReader = cmd.ExecuteReader()
                     While rd.Read()
                         result.Add(Convert.ToString(rd(0)).Trim())

@@ -474,7 +474,7 @@ Partial Public Class fenleraservice
                 ' numeric simply matches nothing instead of raising a conversion error.
                 Using cmdFindFactor As SqlCommand = New SqlCommand("SELECT DISTINCT fldShomareFactor FROM dbo.tblRizeForoosh WHERE CAST(fldCodeTafsili AS nvarchar(50)) = @Code;", hesabdariConn)
                     cmdFindFactor.Parameters.Add("@Code", SqlDbType.NVarChar, 50).Value = normalizedInput
-                    cmdFindFactor.CommandTimeout = TicketOtpResendIntervalSeconds
+                    cmdFindFactor.CommandTimeout = 60
 
                     Using reader As SqlDataReader = cmdFindFactor.ExecuteReader()
                         While reader.Read()

@@ -328,7 +328,7 @@ SELECT
     (SELECT COUNT(1) FROM dbo.TicketOtpThrottle WHERE Mobile=@mobile AND RequestedAt > DATEADD(HOUR,-1,GETDATE())) AS MobileCount,
     (SELECT COUNT(1) FROM dbo.TicketOtpThrottle WHERE RequestIp=@ip AND RequestIp <> '' AND RequestedAt > DATEADD(HOUR,-1,GETDATE())) AS IpCount,
     (SELECT DATEDIFF(SECOND, MAX(RequestedAt), GETDATE()) FROM dbo.TicketOtpThrottle WHERE Mobile=@mobile) AS SecondsSinceLast;", conn)
-                throttleCmd.Parameters.Add("@mobile", SqlDbType.NVarChar, TicketOtpMaxRequestsPerIpPerHour).Value = normalizedMobile
+                throttleCmd.Parameters.Add("@mobile", SqlDbType.NVarChar, 20).Value = normalizedMobile
                 throttleCmd.Parameters.Add("@ip", SqlDbType.NVarChar, 64).Value = If(clientIp, "")
                 Using rdr = throttleCmd.ExecuteReader()
                     If rdr.Read() Then
@@ -348,7 +348,7 @@ SELECT
             ' The limits are 5 requests per mobile and 20 per IP within the last hour. The count
             ' already includes earlier requests, so the 6th request for a mobile within the hour
             ' is refused.
-            If Not (mobileCount < 5 AndAlso ipCount < TicketOtpMaxRequestsPerIpPerHour) Then
+            If Not (mobileCount < TicketOtpMaxRequestsPerMobilePerHour AndAlso ipCount < TicketOtpMaxRequestsPerIpPerHour) Then
                 result.Message = "تعداد درخواست" & ChrW(&H200C) & "های شما بیش از حد مجاز است. لطفاً بعداً تلاش کنید."
                 result.RetryAfterSeconds = TicketOtpResendIntervalSeconds
                 Return result
@@ -357,7 +357,7 @@ SELECT
             ' The throttle row is written before the registration check, so requests for
             ' unregistered numbers also use up quota.
             Using logThrottle As New SqlCommand("INSERT INTO dbo.TicketOtpThrottle(Mobile, RequestIp, RequestedAt) VALUES(@mobile,@ip,GETDATE());", conn)
-                logThrottle.Parameters.Add("@mobile", SqlDbType.NVarChar, TicketOtpMaxRequestsPerIpPerHour).Value = normalizedMobile
+                logThrottle.Parameters.Add("@mobile", SqlDbType.NVarChar, 20).Value = normalizedMobile
                 logThrottle.Parameters.Add("@ip", SqlDbType.NVarChar, 64).Value = If(clientIp, "")
                 logThrottle.ExecuteNonQuery()
             End Using
@@ -374,7 +374,7 @@ SELECT
             If customers.Count > 0 Then
                 ' Invalidate any previously unused OTP requests for this mobile.
                 Using invalidateCmd As New SqlCommand("UPDATE dbo.TicketOtpRequest SET IsUsed=1 WHERE Mobile=@mobile AND IsUsed=0;", conn)
-                    invalidateCmd.Parameters.Add("@mobile", SqlDbType.NVarChar, TicketOtpMaxRequestsPerIpPerHour).Value = normalizedMobile
+                    invalidateCmd.Parameters.Add("@mobile", SqlDbType.NVarChar, 20).Value = normalizedMobile
                     invalidateCmd.ExecuteNonQuery()
                 End Using
 
@@ -386,7 +386,7 @@ SELECT
                 Using insertOtp As New SqlCommand("
 INSERT INTO dbo.TicketOtpRequest(Mobile, CodeHash, Salt, CreatedAt, ExpiresAt, AttemptCount, IsUsed, RequestIp)
 VALUES(@mobile,@codeHash,@salt,GETDATE(),DATEADD(SECOND,@validity,GETDATE()),0,0,@ip);", conn)
-                    insertOtp.Parameters.Add("@mobile", SqlDbType.NVarChar, TicketOtpMaxRequestsPerIpPerHour).Value = normalizedMobile
+                    insertOtp.Parameters.Add("@mobile", SqlDbType.NVarChar, 20).Value = normalizedMobile
                     insertOtp.Parameters.Add("@codeHash", SqlDbType.NVarChar, 128).Value = codeHash
                     insertOtp.Parameters.Add("@salt", SqlDbType.NVarChar, 64).Value = salt
                     insertOtp.Parameters.Add("@validity", SqlDbType.Int).Value = TicketOtpValiditySeconds
@@ -430,7 +430,7 @@ SELECT TOP (1) Id, CodeHash, Salt, AttemptCount
 FROM dbo.TicketOtpRequest
 WHERE Mobile=@mobile AND IsUsed=0 AND ExpiresAt > GETDATE()
 ORDER BY Id DESC;", conn)
-                findOtp.Parameters.Add("@mobile", SqlDbType.NVarChar, TicketOtpMaxRequestsPerIpPerHour).Value = normalizedMobile
+                findOtp.Parameters.Add("@mobile", SqlDbType.NVarChar, 20).Value = normalizedMobile
                 Using rdr = findOtp.ExecuteReader()
                     If rdr.Read() Then
                         otpId = Convert.ToInt64(rdr("Id"))
@@ -452,11 +452,12 @@ ORDER BY Id DESC;", conn)
             ' values 0 to 4 allow a comparison, so a code gets five tries, also when several verify
             ' calls run at once. After that, a new code must be requested.
             Dim attemptCounted As Boolean
-            Using incrementAttempt As New SqlCommand("UPDATE dbo.TicketOtpRequest SET AttemptCount=AttemptCount+1 WHERE Id=@id AND AttemptCount<5;", conn)
+            Using incrementAttempt As New SqlCommand("UPDATE dbo.TicketOtpRequest SET AttemptCount=AttemptCount+1 WHERE Id=@id AND AttemptCount<@maxAttempts;", conn)
                 incrementAttempt.Parameters.Add("@id", SqlDbType.BigInt).Value = otpId
+                incrementAttempt.Parameters.Add("@maxAttempts", SqlDbType.Int).Value = TicketOtpMaxAttempts
                 attemptCounted = incrementAttempt.ExecuteNonQuery() = 1
             End Using
-            If attemptCount >= 5 OrElse Not attemptCounted Then
+            If attemptCount >= TicketOtpMaxAttempts OrElse Not attemptCounted Then
                 result.Message = "تعداد دفعات تلاش بیش از حد مجاز است. لطفاً کد جدید درخواست کنید."
                 Return result
             End If
@@ -490,7 +491,7 @@ ORDER BY Id DESC;", conn)
 INSERT INTO dbo.TicketSession(TokenHash, Mobile, ActiveCodeMoshtari, CreatedAt, ExpiresAt, LastUsedAt)
 VALUES(@tokenHash,@mobile,@activeCode,GETDATE(),DATEADD(DAY,@validityDays,GETDATE()),GETDATE());", conn)
                 insertSession.Parameters.Add("@tokenHash", SqlDbType.NVarChar, 128).Value = sessionTokenHash
-                insertSession.Parameters.Add("@mobile", SqlDbType.NVarChar, TicketOtpMaxRequestsPerIpPerHour).Value = normalizedMobile
+                insertSession.Parameters.Add("@mobile", SqlDbType.NVarChar, 20).Value = normalizedMobile
                 ' NULL is stored when no single customer applies, which is what makes
                 ' RequiresCustomerSelection true on later calls.
                 insertSession.Parameters.Add("@activeCode", SqlDbType.NVarChar, 50).Value = If(primaryCode Is Nothing, DirectCast(DBNull.Value, Object), DirectCast(primaryCode, Object))

@@ -119,7 +119,7 @@ BEGIN
       AND lastMessage.CreatedAt IS NOT NULL
       AND lastMessage.CreatedAt <= DATEADD(DAY,-7,GETDATE());
 END;", conn)
-				c.CommandTimeout = TicketOtpValiditySeconds
+				c.CommandTimeout = 120
 				c.ExecuteNonQuery()
 			End Using
 		End Using
