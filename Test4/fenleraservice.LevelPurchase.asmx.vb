@@ -9,7 +9,6 @@ Imports System.Web.Script.Services
 Imports System.Web.Services.Protocols
 Imports System.ComponentModel
 Imports System.Web.Script.Serialization
-Imports CalvoNia.CalvoNia
 Imports System.Web.Configuration
 
 Partial Public Class fenleraservice

@@ -6,11 +6,9 @@ Imports System.Web.Services.Protocols
 Imports System.ComponentModel
 Imports System.Web.UI
 Imports System.Data.SqlClient
-Imports CalvoNia.DtToJson
 Imports System.Web.Configuration
 Imports System.Security.Cryptography
 Imports System.Net
-Imports System.Net.Http
 Imports System.Net.Mail
 Imports System.Net.HttpWebRequest
 Imports System.Data

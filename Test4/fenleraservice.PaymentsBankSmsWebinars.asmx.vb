@@ -5,7 +5,6 @@ Imports System.Web.Script.Services
 Imports System.Web.Services.WebService
 Imports System.Data.SqlClient
 Imports System.Text
-Imports Arazsoft.Convertor
 Imports CalvoNia
 Imports System.Web.HttpContext
 Imports System.Web.Services.Protocols.SoapProtocolVersion
@@ -15,11 +14,7 @@ Imports System.Data
 Partial Public Class fenleraservice
     Inherits System.Web.Services.WebService
 
-#Region "TicketOtp constants (Pass 5)"
-
-#End Region
-
-#Region "Module Payment Map Lookup (Pass 3)"
+#Region "Module Payment Map Lookup"
     ' Returns the modules whose items are linked to a specific IDFromTableT.
     ' Format: "OK|CODE1:Name1|CODE2:Name2|..."
     <WebMethod()>
@@ -55,7 +50,7 @@ WHERE m.IDFromTableT = @IDFromTableT;", Conn)
     End Function
 #End Region
 
-#Region "Module Activation Save (Pass 4)"
+#Region "Module Activation Save"
     ' Saves module activations for a customer into tblMoshtariha.
     ' Activations format:
     '   "Level:ActiveCode|Level2:ActiveCode2|..."

@@ -11,7 +11,6 @@ Imports CalvoNia
 Imports System.Net.Mail
 Imports System.Text
 Imports System.Security.Cryptography
-Imports Newtonsoft.Json
 Imports System.Text.RegularExpressions
 
 

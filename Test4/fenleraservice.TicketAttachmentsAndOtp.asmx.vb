@@ -166,7 +166,7 @@ Partial Public Class fenleraservice
 
 #End Region
 
-#Region " M1) Ticket media attachments (staged-first flow) "
+#Region " Ticket media attachments (staged-first flow) "
 
     ''' <summary>
     ''' Returns the stored file of a pending (not yet linked to a message) local
