@@ -35,23 +35,23 @@ Partial Public Class fenleraservice
         End If
 
         ' MP3 with ID3v2 tag
-        If header(0) = &H49S AndAlso header(1) = &H44S AndAlso header(2) = &H33S Then Return ".mp3"
+        If header(0) = &H49 AndAlso header(1) = &H44 AndAlso header(2) = &H33 Then Return ".mp3"
         ' AMR
-        If header(0) = &H23S AndAlso header(1) = &H21S AndAlso header(2) = &H41S AndAlso header(3) = &H4DS Then Return ".amr"
+        If header(0) = &H23 AndAlso header(1) = &H21 AndAlso header(2) = &H41 AndAlso header(3) = &H4D Then Return ".amr"
         ' MP3 frame sync
-        If header(0) = &HFFS AndAlso (header(1) And &HE0S) = &HE0S Then Return ".mp3"
+        If header(0) = &HFF AndAlso (header(1) And &HE0) = &HE0 Then Return ".mp3"
         ' Ogg
-        If header(0) = &H4FS AndAlso header(1) = &H67S AndAlso header(2) = &H67S AndAlso header(3) = &H53S Then Return ".ogg"
+        If header(0) = &H4F AndAlso header(1) = &H67 AndAlso header(2) = &H67 AndAlso header(3) = &H53 Then Return ".ogg"
         ' FLAC
-        If header(0) = &H66S AndAlso header(1) = &H4CS AndAlso header(2) = &H61S AndAlso header(3) = &H43S Then Return ".flac"
+        If header(0) = &H66 AndAlso header(1) = &H4C AndAlso header(2) = &H61 AndAlso header(3) = &H43 Then Return ".flac"
         ' WebM / Matroska
-        If header(0) = &H1AS AndAlso header(1) = &H45S AndAlso header(2) = &HDFS AndAlso header(3) = &HA3S Then Return ".webm"
+        If header(0) = &H1A AndAlso header(1) = &H45 AndAlso header(2) = &HDF AndAlso header(3) = &HA3 Then Return ".webm"
 
         ' RIFF container: distinguish WAV from AVI
-        If header.Length >= 12 AndAlso header(0) = &H52S AndAlso header(1) = &H49S AndAlso header(2) = &H46S AndAlso header(3) = &H46S Then
-            If header(8) = &H57S AndAlso header(9) = &H41S AndAlso header(10) = &H56S AndAlso header(11) = &H45S Then
+        If header.Length >= 12 AndAlso header(0) = &H52 AndAlso header(1) = &H49 AndAlso header(2) = &H46 AndAlso header(3) = &H46 Then
+            If header(8) = &H57 AndAlso header(9) = &H41 AndAlso header(10) = &H56 AndAlso header(11) = &H45 Then
                 Return ".wav"
-            ElseIf header(8) = &H41S AndAlso header(9) = &H56S AndAlso header(10) = &H49S Then
+            ElseIf header(8) = &H41 AndAlso header(9) = &H56 AndAlso header(10) = &H49 Then
                 Return ".avi"
             End If
         End If
@@ -60,8 +60,8 @@ Partial Public Class fenleraservice
         ' The ftyp box normally starts at offset 4; a few later offsets are checked too.
         For Each offset As Integer In {4, 8, 12, 16}
             If header.Length >= offset + 8 AndAlso
-               header(offset) = &H66S AndAlso header(offset + 1) = &H74S AndAlso
-               header(offset + 2) = &H79S AndAlso header(offset + 3) = &H70S Then
+               header(offset) = &H66 AndAlso header(offset + 1) = &H74 AndAlso
+               header(offset + 2) = &H79 AndAlso header(offset + 3) = &H70 Then
                 ' The major brand is the four ASCII bytes right after the ftyp tag, and it is
                 ' compared by prefix.
                 Dim brand As String = System.Text.Encoding.ASCII.GetString(header, offset + 4, 4)
