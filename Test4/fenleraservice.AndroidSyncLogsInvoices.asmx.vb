@@ -192,8 +192,6 @@ Partial Public Class fenleraservice
         If Dt.Rows.Count > 0 Then
 
             Try
-                Dim Dr As SqlDataReader
-                Dim Errtest As String
                 Str = "insert into TblVersionAndroidInfo 
     (fldCodeMoshtari,fldImei,fldCodeVisitor,fldNameVisitor,fldDateVersion,fldVersion,fldNumberVersion,fldDateSetup,fldLastVersion,fldTypeVersion) 
     Values(
@@ -260,8 +258,6 @@ Partial Public Class fenleraservice
         If Dt.Rows.Count > 0 Then
 
             Try
-                Dim Dr As SqlDataReader
-                Dim Errtest As String
                 Str = "insert into TblErrorSms 
     (fldShomareMoshtari,fldImei,fldName,fldDate,fldTime,fldMessage,fldVersion,fldVersionNumber,fldAction,fldCheck) 
     Values(
@@ -325,8 +321,6 @@ Partial Public Class fenleraservice
         If Dt.Rows.Count > 0 Then
 
             Try
-                Dim Dr As SqlDataReader
-                Dim Errtest As String
                 Str = "insert into draravio_user.TblAndroidLog 
     (fldShomareMoshtari,fldImei,fldCodeVisitor,fldNameVisitor,fldDate,fldTime,fldMessage,fldVersion,fldVersionNumber,fldAction,fldCheck) 
     Values(
@@ -454,8 +448,6 @@ Partial Public Class fenleraservice
         Dim Connection1 As String
         Dim GConn = New SqlConnection
         Dim GCommand = New SqlCommand
-        Dim Dr As SqlDataReader
-        Dim Messages As String
 
         Dim Errors As String
 

@@ -13,7 +13,7 @@ Partial Public Class fenleraservice
 
         Dim gc As New Class1
         Dim dt As DataTable
-        Dim Cnstr, Message, Param(4) As String
+        Dim Cnstr, Param(4) As String
         Param(0) = MyIp
         Param(1) = "cyvirioo_online"
         Param(2) = "serviceuser"
@@ -41,7 +41,7 @@ Partial Public Class fenleraservice
     Public Function SaveLinkeBackupUser(ByVal ShomareMoshtari As String, ByVal Link As String) As String
         Dim gc As New Class1
         Dim dt As DataTable
-        Dim Cnstr, Message, Param(4) As String
+        Dim Cnstr, Param(4) As String
         Param(0) = MyIp
         Param(1) = "cyvirioo_online"
         Param(2) = "serviceuser"
@@ -71,7 +71,7 @@ Partial Public Class fenleraservice
     Public Function SaveLinkeBackupUser2(ByVal ShomareMoshtari As String, ByVal Link As String, ByVal Sharh As String) As String
         Dim gc As New Class1
         Dim dt As DataTable
-        Dim Cnstr, Message, Param(4) As String
+        Dim Cnstr, Param(4) As String
         Param(0) = MyIp
         Param(1) = "cyvirioo_online"
         Param(2) = "serviceuser"
@@ -101,8 +101,7 @@ Partial Public Class fenleraservice
     <WebMethod()>
     Public Function SaveLogBelnenoDesk(ByVal fldCodeMoshtari As String) As String
         Dim gc As New Class1
-        Dim dt As DataTable
-        Dim Cnstr, Message, Param(4) As String
+        Dim Cnstr, Param(4) As String
         Param(0) = MyIp
         Param(1) = "cyvirioo_online"
         Param(2) = "serviceuser"
@@ -124,7 +123,7 @@ Partial Public Class fenleraservice
     Public Function SaveSharingDesk(ByVal fldHostID As String) As String
         Dim gc As New Class1
 
-        Dim Cnstr, Message, Param(4) As String
+        Dim Cnstr, Param(4) As String
         Param(0) = MyIp
         Param(1) = "cyvirioo_online"
         Param(2) = "serviceuser"
@@ -145,7 +144,7 @@ Partial Public Class fenleraservice
     Public Function GetSharingDesk() As DataTable
         Dim gc As New Class1
         Dim dt As New DataTable
-        Dim Cnstr, Message, Param(4) As String
+        Dim Cnstr, Param(4) As String
         Param(0) = MyIp
         Param(1) = "cyvirioo_online"
         Param(2) = "serviceuser"
@@ -200,7 +199,7 @@ Partial Public Class fenleraservice
     Public Function GetLinkeBackupUser(ByVal ShomareMoshtari As String) As DataTable
         Dim gc As New Class1
         Dim dt As DataTable
-        Dim Cnstr, Message, Param(4) As String
+        Dim Cnstr, Param(4) As String
         Param(0) = MyIp
         Param(1) = "cyvirioo_online"
         Param(2) = "serviceuser"
@@ -341,7 +340,6 @@ group by fldSharhKala "
         Dim gc As New Class1
         Dim dt As New DataTable()
         Dim dtResult As New DataTable()
-        Dim newJson As String
         Dim cWhere As String = ""
         If CodeVisitor = "" Then
             CodeVisitor = 0
@@ -389,7 +387,6 @@ group by fldSharhKala "
         Dim gc As New Class1
         Dim dt As New DataTable()
         Dim dtResult As New DataTable()
-        Dim newJson As String
         Dim cWhere As String = ""
         If CodeTafzili = "" Then
             CodeTafzili = 0
@@ -447,7 +444,6 @@ group by fldSharhKala "
         Dim gc As New Class1
         Dim dt As New DataTable()
         Dim dtResult As New DataTable()
-        Dim newJson As String
         Dim cWhere As String = ""
         If CodeTafzili = "" Then
             CodeTafzili = 0
@@ -506,7 +502,6 @@ group by fldSharhKala "
         Dim gc As New Class1
         Dim dt As New DataTable()
         Dim dtResult As New DataTable()
-        Dim newJson As String
         Dim cWhere As String = ""
         If CodeVisitor = "" Then
             CodeVisitor = 0
@@ -555,7 +550,6 @@ group by fldSharhKala "
         Dim gc As New Class1
         Dim dt As New DataTable()
         Dim dtResult As New DataTable()
-        Dim newJson As String
         Dim cWhere As String = ""
         If CodeVisitor = "" Then
             CodeVisitor = 0
@@ -604,7 +598,6 @@ group by fldSharhKala "
         Dim gc As New Class1
         Dim dt As New DataTable()
         Dim dtResult As New DataTable()
-        Dim newJson As String
         Dim cWhere As String = ""
         If CodeVisitor = "" Then
             CodeVisitor = 0
@@ -650,7 +643,6 @@ group by fldSharhKala "
         Dim gc As New Class1
         Dim dt As New DataTable()
         Dim dtResult As New DataTable()
-        Dim newJson As String
         Dim cWhere As String = ""
         If CodeVisitor = "" Then
             CodeVisitor = 0

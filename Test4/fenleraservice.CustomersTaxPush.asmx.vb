@@ -306,11 +306,9 @@ Partial Public Class fenleraservice
     Public Function SaveTax(CodeMoshtari As String, privateKey As String, memory As String) As Long
 
         Dim class1 As New classMoadian
-        Dim sssf, sssf1 As String
 
         Dim s1 As New SqlConnection
         Dim c1 As New SqlCommand
-        Dim dr As SqlDataReader
         Dim flagSabt As Long
         Try
             s1.ConnectionString = class1.Connect()
@@ -347,11 +345,9 @@ Partial Public Class fenleraservice
     Public Function SaveTidTax(CodeMoshtari As String) As String
 
         Dim class1 As New classMoadian
-        Dim sssf, sssf1 As String
 
         Dim s1 As New SqlConnection
         Dim c1 As New SqlCommand
-        Dim dr As SqlDataReader
         Dim flagSabt As Long
         Try
             s1.ConnectionString = class1.Connect()

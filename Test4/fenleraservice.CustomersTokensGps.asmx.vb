@@ -16,7 +16,7 @@ Partial Public Class fenleraservice
     <WebMethod()>
     Public Function SaveAshkhasNew3(ByVal JsonDt As String, ByVal Imei As String) As String
         Dim myCon As String
-        Dim Str, StrCompare As String
+        Dim Str As String
         Dim Op1 As New Class1
         Dim Js As New System.Web.Script.Serialization.JavaScriptSerializer
         Dim oParams As Object
@@ -99,7 +99,6 @@ Partial Public Class fenleraservice
         Dim Jsondate As Date
         Dim DtResult As New SqlConnection
         Dim mySqlcom As New SqlCommand
-        Dim sdr As SqlDataReader
         Dim Val As Integer
 
         myCon = Connection(Imei)
@@ -307,7 +306,6 @@ Partial Public Class fenleraservice
         y(8) = "8"
         y(9) = "9"
 
-        Dim myChar As String
         For i As Integer = 0 To sNumber.Length - 1
             Dim j As Integer = 0
             Do

@@ -15,7 +15,6 @@ Partial Public Class fenleraservice
     <WebMethod()>
     Public Function SaveDaryaft2(JsonDaryaftDt As String, JsonCheckDaryaftDt As String, Imei As String) As String
         Dim BL As New Class1
-        Dim myConnectionString As String
         Dim ConnectionString As String
         Dim conn As New SqlConnection
         Dim cmd As New SqlCommand
@@ -135,7 +134,6 @@ Partial Public Class fenleraservice
     <WebMethod()>
     Public Function SaveGpsTozie(JsonDt As String, Imei As String) As String
         Dim BL As New Class1
-        Dim myConnectionString As String
         Dim ConnectionString As String
         Dim conn As New SqlConnection
         Dim cmd As New SqlCommand

@@ -12,11 +12,10 @@ Partial Public Class fenleraservice
     <WebMethod()>
     Public Function SaveFaktor4(ByVal JsonDt As String, ByVal Visitor As String, ByVal Imei As String) As String
         Dim o As New Class1
-        Dim connString, cn, strResult1 As String
+        Dim connString, strResult1 As String
         Dim cnn As New SqlClient.SqlConnection
         Dim cmd As New SqlClient.SqlCommand
         connString = Me.Connection(Imei)
-        Dim dr As SqlClient.SqlDataReader
         Dim strResult2 As Integer
         Dim w As DateTime = datenow()
         If connString <> "No Result" Then
@@ -55,11 +54,10 @@ Partial Public Class fenleraservice
     <WebMethod()>
     Public Function SaveFaktor5(ByVal JsonDt As String, ByVal Visitor As String, ByVal Imei As String, ByVal Version As String) As String
         Dim o As New Class1
-        Dim connString, cn, strResult1 As String
+        Dim connString, strResult1 As String
         Dim cnn As New SqlClient.SqlConnection
         Dim cmd As New SqlClient.SqlCommand
         connString = Me.Connection(Imei)
-        Dim dr As SqlClient.SqlDataReader
         Dim w As DateTime = datenow()
         If connString <> "No Result" Then
             Try
@@ -110,11 +108,10 @@ Partial Public Class fenleraservice
     <WebMethod()>
     Public Function SaveFaktor6(ByVal JsonDt As String, ByVal Visitor As String, ByVal Imei As String, ByVal Version As String) As String
         Dim o As New Class1
-        Dim connString, cn, strResult1 As String
+        Dim connString, strResult1 As String
         Dim cnn As New SqlClient.SqlConnection
         Dim cmd As New SqlClient.SqlCommand
         connString = Me.Connection(Imei)
-        Dim dr As SqlClient.SqlDataReader
         Dim w As DateTime = datenow()
         If connString <> "No Result" Then
             Try
@@ -165,11 +162,10 @@ Partial Public Class fenleraservice
     <WebMethod()>
     Public Function SaveTourFromWindows(ByVal JsonDt As String, ByVal CodeMoshtari As String) As String
         Dim o As New Class1
-        Dim connString, cn, strResult1 As String
+        Dim connString, strResult1 As String
         Dim cnn As New SqlClient.SqlConnection
         Dim cmd As New SqlClient.SqlCommand
         connString = Me.ConnectionByCodeMoshtari(CodeMoshtari)
-        Dim dr As SqlClient.SqlDataReader
         Dim strResult2 As Integer
         If connString <> "No Result" Then
             Try
@@ -202,11 +198,10 @@ Partial Public Class fenleraservice
     <WebMethod()>
     Public Function SaveTourFromAndroid(ByVal JsonDt As String, ByVal Imei As String) As String
         Dim o As New Class1
-        Dim connString, cn, strResult1 As String
+        Dim connString, strResult1 As String
         Dim cnn As New SqlClient.SqlConnection
         Dim cmd As New SqlClient.SqlCommand
         connString = Me.Connection(Imei)
-        Dim dr As SqlClient.SqlDataReader
         Dim strResult2 As Integer
         If connString <> "No Result" Then
             Try
@@ -266,7 +261,7 @@ Partial Public Class fenleraservice
     <WebMethod()>
     Public Function SaveLocationMoshtari(ByVal C_Tafzili As String, ByVal Lat As String, ByVal Lon As String, ByVal Imei As String) As String
         Dim o As New Class1
-        Dim dt, dt2, dt3 As DataTable
+        Dim dt, dt3 As DataTable
         Dim cn, cmdstring As String
         cn = Me.Connection(Imei)
         C_Tafzili = EscapeSqlText(C_Tafzili)

@@ -16,7 +16,7 @@ Partial Public Class fenleraservice
 
         Dim cls As New Class1
         Dim dt, dtout As New DataTable
-        Dim query, StrConnection As String
+        Dim StrConnection As String
         Dim result As String = ""
 
         If CodeVisitor = "" Then CodeVisitor = 0
@@ -61,7 +61,7 @@ Partial Public Class fenleraservice
 
         Dim cls As New Class1
         Dim dt, dtout As New DataTable
-        Dim query, StrConnection As String
+        Dim StrConnection As String
         Dim result As String = ""
 
         If CodeVisitor = "" Then CodeVisitor = 0
@@ -101,7 +101,7 @@ Partial Public Class fenleraservice
 
         Dim cls As New Class1
         Dim dt, dtout As New DataTable
-        Dim query, StrConnection As String
+        Dim StrConnection As String
         Dim result As String = ""
 
         If CodeVisitor = "" Then CodeVisitor = 0
@@ -144,7 +144,7 @@ Partial Public Class fenleraservice
 
         Dim cls As New Class1
         Dim dt, dtout As New DataTable
-        Dim query, StrConnection As String
+        Dim StrConnection As String
         Dim result As String = ""
 
         If CodeVisitor = "" Then CodeVisitor = 0
@@ -184,7 +184,7 @@ Partial Public Class fenleraservice
 
         Dim cls As New Class1
         Dim dt, dtout As New DataTable
-        Dim query, StrConnection As String
+        Dim StrConnection As String
         Dim result As String = ""
 
         If CodeVisitor = "" Then CodeVisitor = 0
@@ -224,7 +224,7 @@ Partial Public Class fenleraservice
 
         Dim cls As New Class1
         Dim dt, dtout As New DataTable
-        Dim query, StrConnection As String
+        Dim StrConnection As String
         Dim result As String = ""
 
         If CodeVisitor = "" Then CodeVisitor = 0
@@ -275,7 +275,7 @@ Partial Public Class fenleraservice
 
         Dim cls As New Class1
         Dim dt, dtout As New DataTable
-        Dim query, StrConnection As String
+        Dim StrConnection As String
         Dim result As String = ""
 
 
@@ -323,7 +323,7 @@ Partial Public Class fenleraservice
 
         Dim cls As New Class1
         Dim dt, dtout As New DataTable
-        Dim query, StrConnection As String
+        Dim StrConnection As String
         Dim result As String = ""
 
         If CodeVisitor = "" Then CodeVisitor = 0
@@ -365,7 +365,7 @@ Partial Public Class fenleraservice
 
         Dim cls As New Class1
         Dim dt, dtout As New DataTable
-        Dim query, StrConnection As String
+        Dim StrConnection As String
         Dim result As String = ""
 
         If CodeVisitor = "" Then CodeVisitor = 0
@@ -408,7 +408,7 @@ Partial Public Class fenleraservice
 
         Dim cls As New Class1
         Dim dt, dtout As New DataTable
-        Dim query, StrConnection As String
+        Dim StrConnection As String
         Dim result As String = ""
 
         If CodeVisitor = "" Then CodeVisitor = 0
@@ -451,7 +451,7 @@ Partial Public Class fenleraservice
 
         Dim cls As New Class1
         Dim dt, dtout As New DataTable
-        Dim query, StrConnection As String
+        Dim StrConnection As String
         Dim result As String = ""
 
         If CodeVisitor = "" Then CodeVisitor = 0
@@ -679,7 +679,6 @@ FROM            TblTablighVisitor where FldType=1 and FldVaziat=1 order by Id de
 
     Public Sub updateNotification(ByVal StrConnection As String)
         Dim cls As New Class1
-        Dim dt As DataTable
         Dim query As String
         query = "update tblSendNotification set fldVaziat=1 where fldVaziat=0"
         Try
@@ -695,7 +694,6 @@ FROM            TblTablighVisitor where FldType=1 and FldVaziat=1 order by Id de
     End Sub
     Public Sub updateNotification(ByVal StrConnection As String, ByVal Id As Long)
         Dim cls As New Class1
-        Dim dt As DataTable
         Dim query As String
         query = "update tblSendNotification set fldVaziat=1 where fldVaziat=0 and Id=" & Id
         Try
@@ -710,7 +708,7 @@ FROM            TblTablighVisitor where FldType=1 and FldVaziat=1 order by Id de
 
         Dim cls As New Class1
         Dim dt, dtout As New DataTable
-        Dim query, StrConnection As String
+        Dim StrConnection As String
         Dim result As String = ""
 
         If CodeVisitor = "" Then CodeVisitor = 0

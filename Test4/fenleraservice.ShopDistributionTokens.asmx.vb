@@ -60,7 +60,6 @@ Partial Public Class fenleraservice
     Function SaveShopData(StrQuery As String, CodeShop As String) As String
         Dim Cls As New Class1
         Dim ConStr = ConnectionShop(CodeShop)
-        Dim Dt As DataTable
         Try
             If ConStr <> "No Result" Then
                 Cls.gAp(StrQuery, ConStr)

@@ -30,7 +30,7 @@ Partial Public Class fenleraservice
 
         If ConStr <> "No Result" Then
 
-            Dim Sq, StrDate As String
+            Dim Sq As String
             Dim Con As New SqlClient.SqlConnection()
             Dim cmd As New SqlClient.SqlCommand
 
@@ -186,7 +186,7 @@ Partial Public Class fenleraservice
 
         If ConStr <> "No Result" Then
 
-            Dim Sq, StrDate As String
+            Dim Sq As String
             Dim Con As New SqlClient.SqlConnection()
             Dim cmd As New SqlClient.SqlCommand
 
@@ -319,7 +319,7 @@ Partial Public Class fenleraservice
     Function GetListDeleted(ByVal Imei As String, ByVal StrType As String, ByVal DateUpdate As String) As String
         Dim MyClass1 As New Class1
         Dim DtFactor As DataTable
-        Dim FirstSQLCommand, SqlCommand, NewTime, ConStr As String
+        Dim FirstSQLCommand, SqlCommand, ConStr As String
         Dim arrString(4) As String
 
         ConStr = Connection(Imei)
@@ -354,7 +354,7 @@ Partial Public Class fenleraservice
     Function GetListGroupAshkhas(ByVal Imei As String, ByVal CodeVisitor As String) As String
         Dim MyClass1 As New Class1
         Dim DtFactor As DataTable
-        Dim FirstSQLCommand, SqlCommand, NewTime, ConStr As String
+        Dim FirstSQLCommand, SqlCommand, ConStr As String
         Dim arrString(4) As String
 
         ConStr = Connection(Imei)
@@ -400,7 +400,7 @@ Partial Public Class fenleraservice
     Function GetListGroupAshkhas2(ByVal Imei As String, ByVal CodeVisitor As String) As String
         Dim MyClass1 As New Class1
         Dim DtFactor As DataTable
-        Dim FirstSQLCommand, SqlCommand, NewTime, ConStr As String
+        Dim FirstSQLCommand, SqlCommand, ConStr As String
         Dim arrString(4) As String
 
         ConStr = Connection(Imei)
@@ -446,7 +446,7 @@ Partial Public Class fenleraservice
     Function GetListGroupAshkhas3(ByVal Imei As String, ByVal CodeVisitor As String) As String
         Dim MyClass1 As New Class1
         Dim DtFactor As DataTable
-        Dim FirstSQLCommand, SqlCommand, NewTime, ConStr As String
+        Dim FirstSQLCommand, SqlCommand, ConStr As String
         Dim arrString(4) As String
 
         ConStr = Connection(Imei)
@@ -490,7 +490,7 @@ Partial Public Class fenleraservice
     Function GetListGroupKala(ByVal Imei As String, ByVal CodeVisitor As String) As String
         Dim MyClass1 As New Class1
         Dim DtFactor As DataTable
-        Dim FirstSQLCommand, SqlCommand, NewTime, ConStr As String
+        Dim FirstSQLCommand, SqlCommand, ConStr As String
         Dim arrString(4) As String
 
         ConStr = Connection(Imei)
@@ -531,7 +531,7 @@ Partial Public Class fenleraservice
     Function GetListGroupKala2(ByVal Imei As String, ByVal CodeVisitor As String) As String
         Dim MyClass1 As New Class1
         Dim DtFactor As DataTable
-        Dim FirstSQLCommand, SqlCommand, NewTime, ConStr As String
+        Dim FirstSQLCommand, SqlCommand, ConStr As String
         Dim arrString(4) As String
 
         ConStr = Connection(Imei)

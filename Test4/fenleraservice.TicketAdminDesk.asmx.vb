@@ -243,7 +243,6 @@ ELSE SELECT -1;", cn)
         Dim optSelect As SqlCommand
         Dim optConnect As SqlConnection
         Dim dtPishKhan As New DataTable
-        Dim drPishKhan As SqlDataReader
         Dim i As Integer
 
 

@@ -399,7 +399,6 @@ Partial Public Class fenleraservice
         Dim command As New SqlCommand
         Dim readDr As SqlDataReader
         Dim cnStrshahrak As String
-        Dim cnStr As String
 
 
         Dim sqlQuery As String = ""

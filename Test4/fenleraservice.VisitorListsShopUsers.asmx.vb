@@ -16,7 +16,6 @@ Partial Public Class fenleraservice
         Dim Dt As DataTable
         Dim SqlStr As String
         Dim DbName As String
-        Dim StrCnn As String
         Dim StrConDec(4) As String
         DbName = Connection(Imei)
         If DbName <> "No Result" Then
@@ -63,7 +62,6 @@ Partial Public Class fenleraservice
     <WebMethod()>
     Public Function GetTourVisitorForWindows(ByVal CodeMoshtari As String, ByVal CodeVisitor As String, ByVal Day As String, ByVal Type As String) As String
         Dim cls As New classAlmas
-        Dim SqlStr As String
         Dim Dt As New DataTable
         Dim Dt2 As New DataTable
         Dim DbName As String = ""
@@ -109,7 +107,6 @@ Partial Public Class fenleraservice
         Dim Dt As DataTable
         Dim SqlStr As String
         Dim DbName As String
-        Dim StrCnn As String
         Dim StrConDec(4) As String
         DbName = Connection(Imei)
         If DbName <> "No Result" Then
@@ -136,7 +133,6 @@ Partial Public Class fenleraservice
         Dim Dt As DataTable
         Dim SqlStr As String
         Dim DbName As String
-        Dim StrCnn As String
         Dim StrConDec(4) As String
         DbName = Connection(Imei)
         If DbName <> "No Result" Then
@@ -169,7 +165,6 @@ Partial Public Class fenleraservice
         Dim Dt As DataTable
         Dim SqlStr As String
         Dim DbName As String
-        Dim StrCnn As String
         Dim StrConDec(4) As String
         DbName = Connection(Imei)
         If DbName <> "No Result" Then
@@ -195,7 +190,6 @@ Partial Public Class fenleraservice
         Dim Dt As DataTable
         Dim SqlStr As String
         Dim DbName As String
-        Dim StrCnn As String
         Dim StrConDec(4) As String
         DbName = Connection(Imei)
         If DbName <> "No Result" Then
@@ -222,7 +216,6 @@ Partial Public Class fenleraservice
         Dim Dt As DataTable
         Dim SqlStr As String
         Dim DbName As String
-        Dim StrCnn As String
         Dim StrConDec(4) As String
         DbName = Connection(Imei)
         If DbName <> "No Result" Then
