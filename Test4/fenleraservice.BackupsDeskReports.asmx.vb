@@ -423,8 +423,8 @@ group by fldSharhKala "
             End Try
             Dim SumBedGhabl As Long
             Dim SumBesGhabl As Long
-            SumBedGhabl = Convert.ToString(cmd.Parameters("@SumBedGhabl").Value.ToString())
-            SumBesGhabl = Convert.ToString(cmd.Parameters("@SumBesGhabl").Value.ToString())
+            SumBedGhabl = cmd.Parameters("@SumBedGhabl").Value.ToString()
+            SumBesGhabl = cmd.Parameters("@SumBesGhabl").Value.ToString()
 
             Dim a As New CalvoNia.DatatableToJson
             If dtfill.Rows.Count > 0 Then
@@ -481,8 +481,8 @@ group by fldSharhKala "
             End Try
             Dim SumBedGhabl As Long
             Dim SumBesGhabl As Long
-            SumBedGhabl = Convert.ToString(cmd.Parameters("@SumBedGhabl").Value.ToString())
-            SumBesGhabl = Convert.ToString(cmd.Parameters("@SumBesGhabl").Value.ToString())
+            SumBedGhabl = cmd.Parameters("@SumBedGhabl").Value.ToString()
+            SumBesGhabl = cmd.Parameters("@SumBesGhabl").Value.ToString()
 
             Dim a As New CalvoNia.DatatableToJson
             If dtfill.Rows.Count > 0 Then

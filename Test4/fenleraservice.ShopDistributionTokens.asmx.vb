@@ -489,13 +489,13 @@ Partial Public Class fenleraservice
                     If IsNumeric(dataAf(kk1)("fldCodeSandogh")) = True Then
                         fldCodeSandogh = CStr(dataAf(kk1)("fldCodeSandogh"))
                     Else
-                        fldCodeSandogh = CStr(0)
+                        fldCodeSandogh = "0"
                     End If
                     Dim fldCodeBank As String
                     If IsNumeric(dataAf(kk1)("fldCodeBank")) = True Then
                         fldCodeBank = CStr(dataAf(kk1)("fldCodeBank"))
                     Else
-                        fldCodeBank = CStr(0)
+                        fldCodeBank = "0"
                     End If
                     Dim fldShomareReshte As Integer = 0
                     Dim FldShomareCheck As Integer = CInt(dataAf(kk1)("FldShomareCheck"))
@@ -503,9 +503,9 @@ Partial Public Class fenleraservice
                     Dim FldType As String = Replace(CStr(dataAf(kk1)("fldType")), "'", "''")
                     strQuery = "INSERT INTO tblTempDaryaft " &
                         "(fldShomareDaryaft,fldMablaghDaryafti,FldMablaghTakhfif,FldSharhTakhfif,fldShomareSanad,fldCodeTafzili,fldSharh,fldCodeVaste,fldCodeSandoogh,fldCodeBank,fldDateDaryaft,fldType,fldShomareDaryaftReal,fldShomareCheck) " & vbLf &
-                        "Values(" & CStr(fldShomareDaryaft) & ",'" & CStr(fldMablaghDaryafti) & "','" & CStr(FldMablaghTakhfif) & "','" & CStr(FldSharhKol) & "'," & CStr(fldShomareSanad) &
-                               ",'" & CStr(fldCodeTafzili) & "','" & CStr(fldSharh) & "','" & CStr(fldCodeVaste) & "','" & CStr(fldCodeSandogh) &
-                               "','" & CStr(fldCodeBank) & "','" & CStr(FldDateDaryaft) & "','" & CStr(FldType) & "'," & "NULL" & "," & CStr(FldShomareCheck) & ")"
+                        "Values(" & fldShomareDaryaft & ",'" & fldMablaghDaryafti & "','" & FldMablaghTakhfif & "','" & FldSharhKol & "'," & fldShomareSanad &
+                               ",'" & fldCodeTafzili & "','" & fldSharh & "','" & fldCodeVaste & "','" & fldCodeSandogh &
+                               "','" & fldCodeBank & "','" & FldDateDaryaft & "','" & FldType & "'," & "NULL" & "," & FldShomareCheck & ")"
                     Cls.gAp(strQuery, ConStr)
                     kk1 += 1
                 Loop
